@@ -1,0 +1,4 @@
+Partial Friend NotInheritable Class MainForm
+    Inherits Form
+
+End Class
