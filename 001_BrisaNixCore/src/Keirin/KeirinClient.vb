@@ -34,10 +34,12 @@ Public NotInheritable Class KeirinClient
     Private Const MaxErrorDumps = 10
     Private ReadOnly _dumpCounts As New Dictionary(Of String, Integer)()
 
+    Private Const TooManyRequests As HttpStatusCode = CType(429, HttpStatusCode)
+
     Private Shared ReadOnly VenuesCacheTime As TimeSpan = TimeSpan.FromSeconds(30)
     Private Shared ReadOnly HeaderCacheTime As TimeSpan = TimeSpan.FromSeconds(20)
 
-    ''' <summary>始発の間隔を空け、同時実行数を絞るための HttpClient（SocketsHttpHandler）。</summary>
+    ''' <summary>始発の間隔を空け、同時実行数を絞るための HttpClient（HttpClientHandler）。</summary>
     ''' <param name="clock">サーバーの時刻を記録する時計。</param>
     ''' <param name="maxConcurrency">同時実行数（始発の間隔をあけ同時実行数を制限）。</param>
     ''' <param name="handler">通信ハンドラー（検証用の差し替え）</param>
@@ -51,9 +53,8 @@ Public NotInheritable Class KeirinClient
 
         ' ハンドラー（通信設定）の初期化
         If handler Is Nothing Then
-            handler = New SocketsHttpHandler With {
-                .AutomaticDecompression = DecompressionMethods.All,
-                .PooledConnectionLifetime = TimeSpan.FromMinutes(5),
+            handler = New HttpClientHandler With {
+                .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate,
                 .UseCookies = True,
                 .CookieContainer = New CookieContainer()
             }
@@ -87,7 +88,7 @@ Public NotInheritable Class KeirinClient
         End If
         ' Photo requests do not sync the clock and carry none of the JSON request headers.
         Return SendAsync(Of Byte())(Function() New HttpRequestMessage(HttpMethod.Get, url),
-                                    Function(c, t) c.ReadAsByteArrayAsync(t),
+                                    Function(c, t) c.ReadAsByteArrayAsync(),
                                     ct, False)
     End Function
 
@@ -172,7 +173,7 @@ Public NotInheritable Class KeirinClient
                                         request.Headers.Referrer = New Uri(KeirinUrls.RacePage)
                                         Return request
                                     End Function,
-                                    Function(c, t) c.ReadAsStringAsync(t),
+                                    Function(c, t) c.ReadAsStringAsync(),
                                     ct, True)
     End Function
 
@@ -227,8 +228,11 @@ Public NotInheritable Class KeirinClient
         Inherits HttpRequestException
 
         Public Sub New(message As String, status As HttpStatusCode)
-            MyBase.New(message, Nothing, status)
+            MyBase.New(message)
+            Me.StatusCode = status
         End Sub
+
+        Public ReadOnly Property StatusCode As HttpStatusCode
     End Class
 
     Public Async Function GetVenuesAsync(raceDate As DateTime, ct As CancellationToken) As Task(Of IReadOnlyList(Of VenueDay)) Implements IKeirinSource.GetVenuesAsync
@@ -487,19 +491,19 @@ Public NotInheritable Class KeirinClient
                                 Clock.Observe(response.Headers.Date, sentAt, DateTime.UtcNow)
                             End If
                         End If
-                        If CInt(response.StatusCode) >= 400 AndAlso CInt(response.StatusCode) < 500 AndAlso response.StatusCode <> HttpStatusCode.TooManyRequests Then
+                        If CInt(response.StatusCode) >= 400 AndAlso CInt(response.StatusCode) < 500 AndAlso response.StatusCode <> TooManyRequests Then
                             ' A 404 still throws but is not counted in ErrorCount.
                             If response.StatusCode <> HttpStatusCode.NotFound Then
                                 Interlocked.Increment(_errorCount)
                             End If
                             Throw New PermanentHttpException(String.Format("取得に失敗しました: {0}（HTTP {1}）", ShortUrl(url), CInt(response.StatusCode)), response.StatusCode)
                         End If
-                        If response.StatusCode = HttpStatusCode.TooManyRequests OrElse CInt(response.StatusCode) >= 500 Then
+                        If response.StatusCode = TooManyRequests OrElse CInt(response.StatusCode) >= 500 Then
                             retryDelay = TimeSpan.FromSeconds(5 * attempt)
                             ' Delays every later start, not just this one. On attempt 1 no request
                             ' starts for 5 s, and on attempt 2 for 10 s.
                             PushBackStarts(retryDelay)
-                            Throw New HttpRequestException(String.Format("HTTP {0}", CInt(response.StatusCode)), Nothing, response.StatusCode)
+                            Throw New HttpRequestException(String.Format("HTTP {0}", CInt(response.StatusCode)))
                         End If
                         ' Any remaining non-2xx code below 400 throws a plain
                         ' HttpRequestException, which the catch below treats as transient and

@@ -479,7 +479,7 @@ Namespace Keirin
                 Next
 
                 ' Any endFlg other than "1" is treated as still on sale.
-                result.State = If(ended, OddsPageState.FinalOdds, OddsPageState.ClosingSoon)
+                result.State = If(ended, OddsPageState.Final, OddsPageState.Live)
                 result.Snapshots = {New OddsSnapshot(race, bt, fetchedAt, result.State, updated, odds)}
                 Return result
             End Using

@@ -41,7 +41,11 @@ Namespace Updates
             Dim busted = url & If(url.Contains("?"c), "&", "?") & "t=" & DateTime.UtcNow.Ticks.ToString()
             ' A failed request or a cancellation surfaces here as an exception and propagates to
             ' the caller.
-            Dim json = Await http.GetStringAsync(busted, ct).ConfigureAwait(False)
+            Dim json As String
+            Using response = Await http.GetAsync(busted, ct).ConfigureAwait(False)
+                response.EnsureSuccessStatusCode()
+                json = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
+            End Using
             Dim manifest = UpdateManifest.Parse(json)
             Return New UpdateCheckResult(manifest, currentVersion)
         End Function

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.Versioning
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
@@ -8,7 +7,6 @@ Imports BrisaNix.Core.Infrastructure
 Namespace Voting
 
     ''' <summary>インターネット投票の認証情報を保管する。DPAPI（CurrentUser）で暗号化した single JSON。設定フォルダ直下の別ファイル（settings.json 等は触らない）。平文は残らない。</summary>
-    <SupportedOSPlatform("windows")>
     Public NotInheritable Class VoteCredentialStore
         ''' <summary>
         ''' Set once in the constructor and never changed, so every method works on the same file.
@@ -47,10 +45,11 @@ Namespace Voting
                 ' previous vote.cred as it was, not half-written.
                 Dim tmp = FilePath & ".tmp"
                 File.WriteAllBytes(tmp, protectedBytes)
-                File.Move(tmp, FilePath, overwrite:=True)
+                If File.Exists(FilePath) Then File.Delete(FilePath)
+                File.Move(tmp, FilePath)
             Finally
                 ' Clears only this byte buffer, on success or failure.
-                Array.Clear(plain)
+                Array.Clear(plain, 0, plain.Length)
             End Try
         End Sub
 
@@ -64,7 +63,7 @@ Namespace Voting
             Try
                 Return JsonSerializer.Deserialize(Of VoteCredentials)(plain)
             Finally
-                Array.Clear(plain)
+                Array.Clear(plain, 0, plain.Length)
             End Try
         End Function
 
