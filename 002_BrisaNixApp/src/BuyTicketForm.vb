@@ -168,7 +168,7 @@ Friend NotInheritable Class BuyTicketForm
         Dim msg As String
         Dim button As String
         Select Case _purchase.Mode
-            Case VoteMode.Auto
+            Case VoteMode.Submit
                 msg = "「投票する」を押すと、投票サイト（KEIRIN.JP）の画面を開いて、このレースの買い目リストに買い目を入れ、投票の確定（暗証番号・「投票」・確認の「OK」）まで自動で行います。実際に購入します。結果（成立・要確認・失敗）はメイン画面のログと「購入記録」に残り、ライブ映像の下で当たり外れを確かめられます。（暗証番号を保存していなければ、確認画面で止めます）"
                 button = "投票する（実際に購入）"
             Case VoteMode.DryRun
@@ -380,7 +380,7 @@ Friend NotInheritable Class BuyTicketForm
     Private Sub AddTestPlan()
         Dim race = _getRace.Invoke()
         Dim racers = If(race?.Racers, New List(Of RacerEntry)())
-        Dim cars = TestBetPlan.PickCars(racers, _history.Latest(_raceKey, BetType.Nirenhuku))
+        Dim cars = TestBetPlan.PickCars(racers, _history.Latest(_raceKey, BetType.Quinella))
         ' Nothing is returned when the roster can't supply enough running cars. The message
         ' asks for at least 4 non-absent cars.
         If cars Is Nothing Then
@@ -417,7 +417,7 @@ Friend NotInheritable Class BuyTicketForm
         Dim selected = BetSelection.ParseText(bt, String.Join(" ", combos)).Combinations
         If selected.Count = 0 Then Return $"{name} の買い目を読めませんでした: {String.Join(" ", combos)}"
         Dim moved = ""
-        If SelectedBetType <> bt OrElse SelectedMethod <> BetMethod.Combinations Then
+        If SelectedBetType <> bt OrElse SelectedMethod <> BetMethod.Normal Then
             ' The current input is moved to the list only when it could be added by hand,
             ' meaning there are no problems and no placement is in progress.
             If _orders.Count > 0 AndAlso _addToListButton.Enabled Then
@@ -433,7 +433,7 @@ Friend NotInheritable Class BuyTicketForm
             OnBetTypeChanged()
             ' _building is false again here, so selecting the method runs OnMethodChanged
             ' through Changed.
-            _methodChoice.SelectIndex(_methodChoice.IndexOf(BetMethod.Combinations))
+            _methodChoice.SelectIndex(_methodChoice.IndexOf(BetMethod.Normal))
         End If
         'すでにある買い目（入力欄と追加済み両方）はまた入れない
         Dim existing = BetSelection.ParseText(bt, _textBox.Text).Combinations.ToHashSet()
@@ -523,14 +523,14 @@ Friend NotInheritable Class BuyTicketForm
 
     Private ReadOnly Property SelectedMethod As BetMethod
         Get
-            Return If(_methodChoice.HasSelection, _methodChoice.SelectedValue, BetMethod.Combinations)
+            Return If(_methodChoice.HasSelection, _methodChoice.SelectedValue, BetMethod.Normal)
         End Get
     End Property
 
     ''' <summary>入力中の選択肢が枠番ボタン（フォーメーション／ボックス）か。</summary>
     Private ReadOnly Property IsBracketButtons As Boolean
         Get
-            Return BetTypeInfo.IsBracket(SelectedBetType) AndAlso SelectedMethod <> BetMethod.Combinations
+            Return BetTypeInfo.IsBracket(SelectedBetType) AndAlso SelectedMethod <> BetMethod.Normal
         End Get
     End Property
 
@@ -547,12 +547,12 @@ Friend NotInheritable Class BuyTicketForm
         If BetTypeInfo.IsBracket(bt) Then
             _methodChoice.Add("フォーメーション", BetMethod.Formation)
             _methodChoice.Add("ボックス", BetMethod.Box)
-            _methodChoice.Add("組番を入力", BetMethod.Combinations)
+            _methodChoice.Add("組番を入力", BetMethod.Normal)
         Else
             _methodChoice.Add("フォーメーション", BetMethod.Formation)
-            _methodChoice.Add("ながし", BetMethod.Nagashi)
+            _methodChoice.Add("ながし", BetMethod.Wheel)
             _methodChoice.Add("ボックス", BetMethod.Box)
-            _methodChoice.Add("組番を入力", BetMethod.Combinations)
+            _methodChoice.Add("組番を入力", BetMethod.Normal)
         End If
         Dim i = _methodChoice.IndexOf(prev)
         If i < 0 Then i = 0
@@ -590,7 +590,7 @@ Friend NotInheritable Class BuyTicketForm
         Dim label = BetTypeInfo.DisplayName(bt)
 
         Select Case SelectedMethod
-            Case BetMethod.Combinations
+            Case BetMethod.Normal
                 If BetTypeInfo.IsBracket(bt) Then
                     _hint.Text = $"枠番（1〜6）の組番を空白・改行で区切って入力します（例：{ExampleCombos(bt)}）。" &
                         "同じ枠どうし（4-4 など）は、その枠に2車いるレースだけ買えます。9車立ての枠は 1・2・3・4-5・6-7・8-9 です。" &
@@ -637,7 +637,7 @@ Friend NotInheritable Class BuyTicketForm
                     Next
                 End If
 
-            Case BetMethod.Nagashi
+            Case BetMethod.Wheel
                 If BetTypeInfo.IsOrdered(bt) Then
                     _hint.Text = $"軸の着を選び、その着に置く車と相手を押します。「全」で軸以外の車（欠車を除く）をすべて相手にします" &
                         $"（例：1着 軸① 相手「全」→ {If(count = 3, "1-全-全", "1-全")}）。マルチにすると軸と相手の着順を問いません。"
@@ -674,9 +674,9 @@ Friend NotInheritable Class BuyTicketForm
 
     Private Shared Function FormationExample(bt As BetType) As String
         Select Case bt
-            Case BetType.Sanrentan : Return "1着①・2着「全」・3着「全」→ 1-全-全（9車立てで56点）"
-            Case BetType.Sanrenhuku : Return "1組目①・2組目「全」・3組目「全」→ 1=全=全（9車立てで28点）"
-            Case BetType.Nirentan : Return "1着①・2着「全」→ 1-全（9車立てで8点）"
+            Case BetType.Trifecta : Return "1着①・2着「全」・3着「全」→ 1-全-全（9車立てで56点）"
+            Case BetType.Trio : Return "1組目①・2組目「全」・3組目「全」→ 1=全=全（9車立てで28点）"
+            Case BetType.Exacta : Return "1着①・2着「全」→ 1-全（9車立てで8点）"
             Case Else : Return "1組目①・2組目「全」→ 1=全（9車立てで8点）"
         End Select
     End Function
@@ -991,11 +991,11 @@ Friend NotInheritable Class BuyTicketForm
         ' Bracket buttons are turned into an explicit list of combinations, so the selection
         ' is passed on as Combinations.
         If IsBracketButtons Then
-            selection.Method = BetMethod.Combinations
+            selection.Method = BetMethod.Normal
             selection.Combinations.AddRange(BracketCombinationsFromButtons(_inputProblems))
         Else
             Select Case selection.Method
-                Case BetMethod.Combinations
+                Case BetMethod.Normal
                     Dim parsed = BetSelection.ParseText(selection.BetType, _textBox.Text)
                     selection.Combinations.AddRange(parsed.Combinations)
                     For Each kv In parsed.Amounts
@@ -1008,7 +1008,7 @@ Friend NotInheritable Class BuyTicketForm
                     selection.First.AddRange(Selected(RowRole.Group, 0))
                     selection.Second.AddRange(Selected(RowRole.Group, 1))
                     selection.Third.AddRange(Selected(RowRole.Group, 2))
-                Case BetMethod.Nagashi
+                Case BetMethod.Wheel
                     If BetTypeInfo.IsOrdered(selection.BetType) Then
                         selection.Multi = _multi.Checked
                         Dim axisRows = _rows.Where(Function(x) x.Role = RowRole.Axis).
@@ -1328,7 +1328,7 @@ Friend NotInheritable Class BuyTicketForm
         ' that may have been voted, or that were input only, are counted.
         Dim entries = _ledger.Entries(_raceKey.RaceDate).
             Where(Function(e) e.Race = _raceKey.ToString() AndAlso
-                               (e.MayBeVoted OrElse e.Status = LedgerStatus.InputOnly)).ToList()
+                               (e.MayBeVoted OrElse e.Status = LedgerStatus.Prepared)).ToList()
         Dim lineText As String
         If entries.Count = 0 Then
             lineText = $"このレースで投票サイトに入れた買い目: まだありません"
@@ -1343,10 +1343,10 @@ Friend NotInheritable Class BuyTicketForm
 
     Private Shared Function StatusName(status As LedgerStatus) As String
         Select Case status
-            Case LedgerStatus.Voted : Return "成立"
-            Case LedgerStatus.Unverified : Return "要確認"
+            Case LedgerStatus.Confirmed : Return "成立"
+            Case LedgerStatus.Unknown : Return "要確認"
             Case LedgerStatus.DryRun : Return "動作確認"
-            Case LedgerStatus.InputOnly : Return "入力のみ"
+            Case LedgerStatus.Prepared : Return "入力のみ"
             Case LedgerStatus.Failed : Return "失敗"
             Case Else : Return status.ToString()
         End Select
@@ -1404,9 +1404,9 @@ Friend NotInheritable Class BuyTicketForm
     Private Async Function PlaceAsync() As Task
         Dim orders = AllOrders()
         If orders.Count = 0 Then Return
-        Dim actionName = If(_purchase.Mode = VoteMode.Manual, "投票サイトに入れる", "投票サイトで投票")
+        Dim actionName = If(_purchase.Mode = VoteMode.PrepareOnly, "投票サイトに入れる", "投票サイトで投票")
 
-        If _purchase.Mode = VoteMode.Auto Then
+        If _purchase.Mode = VoteMode.Submit Then
             Dim total = orders.Sum(Function(o) o.Combinations.Count)
             Dim amount = orders.Sum(Function(o) o.TotalYenLong)
             If MessageBox.Show(Me,
@@ -1442,7 +1442,7 @@ Friend NotInheritable Class BuyTicketForm
                     MessageBox.Show(Me, $"{_raceKey.DisplayName}" & Environment.NewLine &
                                     $"投票サイトで買えませんでした（投票はしていません）。{Environment.NewLine}{entry.Message}",
                                     actionName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                Case LedgerStatus.Unverified
+                Case LedgerStatus.Unknown
                     ' The outcome is unknown and the orders may have been bought, so the list
                     ' and inputs are cleared. A second click cannot then send the same orders
                     ' again.
@@ -1489,6 +1489,12 @@ Friend NotInheritable Class BuyTicketForm
         AddHandler clearButton.Click, Sub(s, e) ClearInputs()
         panel.Controls.Add(clearButton)
 
+        Dim testButton As New Button() With {
+            .Text = "テスト用の買い目", .AutoSize = True, .MinimumSize = New Size(140, 36), .Margin = New Padding(8, 0, 0, 0)}
+        Theme.StyleButton(testButton, Nothing)
+        AddHandler testButton.Click, Sub(s, e) AddTestPlan()
+        panel.Controls.Add(testButton)
+
         Dim closeButton As New Button() With {
             .Text = "閉じる", .AutoSize = True, .MinimumSize = New Size(100, 36), .Margin = New Padding(8, 0, 0, 0)}
         Theme.StyleButton(closeButton, Nothing)
@@ -1509,12 +1515,12 @@ Friend NotInheritable Class BuyTicketForm
 
     Private Shared Function ExampleCombos(bt As BetType) As String
         Select Case bt
-            Case BetType.Sanrentan : Return "1-2-3 1-3-2"
-            Case BetType.Sanrenhuku : Return "1=2=3 1=2=4"
-            Case BetType.Nirentan : Return "1-2 2-1"
-            Case BetType.Nirenhuku, BetType.Wide : Return "1=2 1=3"
-            Case BetType.Wakutan : Return "1-2 4-4"
-            Case BetType.Wakuhuku : Return "1=2 4=4"
+            Case BetType.Trifecta : Return "1-2-3 1-3-2"
+            Case BetType.Trio : Return "1=2=3 1=2=4"
+            Case BetType.Exacta : Return "1-2 2-1"
+            Case BetType.Quinella, BetType.Wide : Return "1=2 1=3"
+            Case BetType.BracketExacta : Return "1-2 4-4"
+            Case BetType.BracketQuinella : Return "1=2 4=4"
             Case Else : Return "1 3"
         End Select
     End Function

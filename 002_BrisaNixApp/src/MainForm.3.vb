@@ -51,9 +51,9 @@ Partial Friend NotInheritable Class MainForm
         _grid.SetRows(rows)
         Dim stateText As String
         Select Case latest.State
-            Case OddsPageState.OnSale
+            Case OddsPageState.Live
                 stateText = $"発売中（サイトのオッズ更新 {If(latest.SiteUpdatedAt.HasValue, latest.SiteUpdatedAt.Value.ToString("hh\:mm"), "-")}）"
-            Case OddsPageState.Confirmed
+            Case OddsPageState.Final
                 stateText = "確定オッズ"
             Case Else
                 stateText = "まだオッズがありません（発売前）"
@@ -66,8 +66,8 @@ Partial Friend NotInheritable Class MainForm
 
     Friend Shared Function TopBasisName(basis As TopMoverBasis) As String
         Select Case basis
-            Case TopMoverBasis.FromStartWindow : Return "監視開始比"
-            Case TopMoverBasis.FromPrevious : Return "前回比"
+            Case TopMoverBasis.SinceStart : Return "監視開始比"
+            Case TopMoverBasis.Previous : Return "前回比"
             Case Else : Return "5分前比"
         End Select
     End Function
@@ -392,7 +392,7 @@ Partial Friend NotInheritable Class MainForm
         ' The ledger keys races by the string form of RaceKey, so both sides must use
         ' key.ToString().
         Dim entries = _purchaseLedger.Entries(key.RaceDate).
-            Where(Function(e) e.RaceKey = raceId).
+            Where(Function(e) e.Race = raceId).
             ToList()
         If entries.Count = 0 Then
             panel.SetBets("", "", False, Nothing)
@@ -401,7 +401,7 @@ Partial Friend NotInheritable Class MainForm
         Dim judge = ""
         Dim isHit = False
         Dim result = _results.GetResults(key.RaceDate).
-            FirstOrDefault(Function(r) r.RaceKey = raceId)
+            FirstOrDefault(Function(r) r.Race.ToString() = raceId)
         ' Without payouts no hit or miss is shown, only the bets.
         If result IsNot Nothing AndAlso result.Payouts.Count > 0 Then
             ' One hit from any entry marks the whole race as a hit.
@@ -410,8 +410,8 @@ Partial Friend NotInheritable Class MainForm
             judge = If(isHit, "的中！ " & String.Join("、", hits),
                        $"結果 {result.OrderText}　はずれ")
         End If
-        Dim total = entries.Sum(Function(e) e.TotalPoints)
-        Dim betsTotalText = $"買い目 {total}点 計 {entries.Sum(Function(e) e.TotalPrice):#,0}円"
+        Dim total = entries.Sum(Function(e) e.Combinations.Count)
+        Dim betsTotalText = $"買い目 {total}点 計 {entries.Sum(Function(e) e.TotalYen):#,0}円"
         ' 拡大表示用の買い目内訳（買い目ごとに1行）。
         Dim detail = betsTotalText & Environment.NewLine &
             String.Join(Environment.NewLine, entries.Select(AddressOf BetLine))
@@ -422,10 +422,10 @@ Partial Friend NotInheritable Class MainForm
     ' ライブ画面の買い目行: 式別ごとに「式別  組み合わせ1, 組み合わせ2, …」。
     Private Shared Function LiveBetLines(entries As IEnumerable(Of LedgerEntry)) As IEnumerable(Of String)
         ' Bet types are ordered by their enum value, not by display name.
-        Return entries.GroupBy(Function(e) e.Type).
+        Return entries.GroupBy(Function(e) e.BetType).
             OrderBy(Function(g) g.Key).
             Select(Function(g) $"{BetTypeInfo.DisplayName(g.Key)}{BetTypeInfo.CodeOf(g.Key)}  " &
-                               String.Join(", ", g.Select(Function(e) e.Combination)))
+                               String.Join(", ", g.SelectMany(Function(e) e.Combinations)))
     End Function
 
     ' 賭け情報欄の中身を更新した時刻。

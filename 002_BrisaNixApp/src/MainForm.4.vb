@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class MainForm
                 Dim pays = fetched.PayoutsOf(b)
                 If pays.Count = 0 Then Continue For
                 lines.Add($"{BetTypeInfo.DisplayName(b)}  " &
-                          String.Join(" / ", pays.Select(Function(p) Purchase.SpecToText(p.Spec, p.Odds))))
+                          String.Join(" / ", pays.Select(Function(p) $"{p.Combination} {p.PayoutYen:#,0}円")))
             Next
             lines.Add("")
         End If
@@ -60,7 +60,7 @@ Partial Friend NotInheritable Class MainForm
             lines.AddRange(bets.Select(AddressOf BetLine))
             If hasResult Then
                 Dim hits = bets.SelectMany(
-                    Function(e) HitSuffixes(e, fetched)).ToList()
+                    Function(e) Judger.JudgeEntry(e, fetched)).ToList()
                 lines.Add(If(hits.Count > 0,
                              "的中！ " & String.Join("、", hits),
                              "はずれ"))
@@ -390,7 +390,11 @@ Partial Friend NotInheritable Class MainForm
         If info Is Nothing Then Return
         Dim key = info.Key
         _raceMenu.Items.Clear()
-        Theme.AddMenuItem(_raceMenu, $"{key.DisplayName} の車券を買う", Sub() SelectRaceFromOutside(key), "", True)
+        Theme.AddMenuItem(_raceMenu, $"{key.DisplayName} の車券を買う",
+                          Sub()
+                              SelectRaceFromOutside(key)
+                              OpenBuyTicketFor(key)
+                          End Sub, "", True)
         Theme.AddMenuItem(_raceMenu, $"{key.VenueName}のライブ中継を開く", Sub() OpenLive(key.PlaceCode), "", True)
         Theme.AddMenuItem(_raceMenu, $"{key.DisplayName} を投票サイトで開く",
                           Sub()

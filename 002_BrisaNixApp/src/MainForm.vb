@@ -170,7 +170,7 @@ Partial Friend NotInheritable Class MainForm
         center.Controls.Add(side)
         ' The side pane takes half the center width, clamped to 270–460 px. A 700 px center gives
         ' 350, 1200 gives 460, and 400 gives 270.
-        AddHandler center.Resize, Sub(s, e) side.Width = Math.Clamp(center.ClientSize.Width \ 2, 270, 460)
+        AddHandler center.Resize, Sub(s, e) side.Width = Math.Max(270, Math.Min(center.ClientSize.Width \ 2, 460))
         _topBand = BuildTop()
         ' Center is added before the top band, so the band docks above it and center fills below.
         ' When the band is hidden for the wide live layout, center takes the full height.

@@ -22,7 +22,6 @@ Friend Module Program
             ' is using them.
             UpdateInstaller.CleanupLeftovers(AppUpdate.AppDirectory, AppUpdate.DownloadDirectory)
             ' These settings must be applied before any window is created.
-            Application.SetHighDpiMode(HighDpiMode.SystemAware)
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
             ' UI スレッドの例外は ThreadException で受け取る。

@@ -70,7 +70,7 @@ Partial Friend NotInheritable Class VoteForm
     Private _balanceTick As Integer
     Private _lastBalanceKey As String = ""
 
-    Public Sub New(site As VoteSiteInfo, store As VoteCredentialStore, getRaceSiteKey As Func(Of RaceKey, Task(Of String)), probeDirectory As String, Optional mode As VoteMode = VoteMode.Manual)
+    Public Sub New(site As VoteSiteInfo, store As VoteCredentialStore, getRaceSiteKey As Func(Of RaceKey, Task(Of String)), probeDirectory As String, Optional mode As VoteMode = VoteMode.PrepareOnly)
         _site = site
         _store = store
         _getRaceSiteKey = getRaceSiteKey
@@ -125,9 +125,9 @@ Partial Friend NotInheritable Class VoteForm
 
     Private Sub SetModeNote(mode As VoteMode)
         Select Case mode
-            Case VoteMode.Auto
+            Case VoteMode.Submit
                 _note.Text = "「車券を買う」の「投票する」で、この画面で投票の確定（暗証番号・「投票」・「OK」）まで自動で行います。手で開いた確認画面では、ボタンは押しません。"
-            Case VoteMode.Test
+            Case VoteMode.DryRun
                 _note.Text = "【動作確認モード】「車券を買う」の「投票する」で、「投票」まで押して確認の金額を確かめ、「キャンセル」します（投票はしません）。"
             Case Else
                 _note.Text = "投票の確定（確認画面の「投票」と「OK」）は、この画面でご自身で押してください（設定で、自動で押すようにもできます）。"
@@ -274,7 +274,7 @@ Partial Friend NotInheritable Class VoteForm
         Dim text = message & "（買えたかどうかを、投票サイトの照会で確かめてください）"
         If Not IsDisposed Then SetStatus(text, Theme.RedColor)
         RaiseEvent LogMessage(Me, "[投票サイト] [要確認] " & text)
-        Return New BetPrepareResult() With {.Status = LedgerStatus.Uncertain, .Message = text}
+        Return New BetPrepareResult() With {.Status = LedgerStatus.Unknown, .Message = text}
     End Function
 
     ''' <summary>買い目スクリプトの結果（JSON）を診断として保存する。</summary>
@@ -393,12 +393,12 @@ Partial Friend NotInheritable Class VoteForm
         If _filling Then Return Failed("ほかの買い目を入れている途中です。終わってから、もう一度押してください。")
         If items Is Nothing OrElse items.Count = 0 Then Return Failed("買い目がありません。")
         SetModeNote(mode)
-        If mode <> VoteMode.Manual Then
+        If mode <> VoteMode.PrepareOnly Then
             Dim saved = _store.TryLoad()
             If saved Is Nothing OrElse Not saved.HasPincode Then
                 ' Without a saved PIN, the confirm page cannot be completed, so the fill stops
                 ' there as in Manual mode.
-                mode = VoteMode.Manual
+                mode = VoteMode.PrepareOnly
                 RaiseEvent LogMessage(Me, "[投票サイト] 暗証番号が保存されていないため、投票の確認画面で止めます（「ログイン情報」で暗証番号を保存すると、投票まで自動で行います）。")
             End If
         End If
@@ -448,7 +448,7 @@ Partial Friend NotInheritable Class VoteForm
             Select Case page.State
                 Case CartScriptState.OtherRace
                     Return Failed(String.Format("投票サイトで {0} を開けませんでした（画面は {1} を表示しています。発売していないか、締切を過ぎている可能性があります）。", race.DisplayName, PageRaceText(page)))
-                Case CartScriptState.Confirm
+                Case CartScriptState.ConfirmScreen
                     Return Failed("投票サイトが投票の確認画面のままです。確認画面の「買い目変更」を押してから、もう一度押してください。")
             End Select
 
@@ -457,7 +457,7 @@ Partial Friend NotInheritable Class VoteForm
             ' In Auto and Test modes, leftover list items and drafts are always replaced
             ' without asking, so they are never voted with the app's bets. The logged count
             ' covers list items only.
-            If (page.ItemCount > 0 OrElse page.DraftCount > 0) AndAlso mode <> VoteMode.Manual Then
+            If (page.ItemCount > 0 OrElse page.DraftCount > 0) AndAlso mode <> VoteMode.PrepareOnly Then
                 RaiseEvent LogMessage(Me, String.Format("[投票サイト] 買い目リストに残っていた買い目（{0}点）を消してから、アプリの買い目を入れます（一緒に投票されないように）。", page.ItemCount))
             ElseIf page.ItemCount > 0 OrElse page.DraftCount > 0 Then
                 Dim otherCount = VoteCartScript.OtherRaceItemCount(page, race)
@@ -480,9 +480,9 @@ Partial Friend NotInheritable Class VoteForm
             SetStatus(String.Format("{0} の買い目リストに {1}点（{2:#,0}円）を入れています…", race.DisplayName, items.Count, total), Theme.DimColor)
             Dim added = Await RunCartAsync(race, items, fillMode)
             last = added
-            If added.State <> CartScriptState.Added Then
+            If added.State <> CartScriptState.Filled Then
                 ' 999 is the limit shown to the user for the site's list.
-                If added.State = CartScriptState.Limit Then Return Failed(String.Format("投票サイトの買い目リストに入れられるのは {0}点 までです。", 999))
+                If added.State = CartScriptState.TooMany Then Return Failed(String.Format("投票サイトの買い目リストに入れられるのは {0}点 までです。", 999))
                 Return Failed(String.Format("買い目リストに入れられませんでした（{0}{1}）。この画面で、手で買い目を入れてください。", added.State, If(added.Message = "", "", ": " & added.Message)))
             End If
 
@@ -493,7 +493,7 @@ Partial Friend NotInheritable Class VoteForm
             For i = 1 To 12
                 If matched Then Exit For
                 Await Task.Delay(250)
-                check = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Read)
+                check = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Check)
                 matched = VoteCartScript.Contains(check, race, items, kept)
             Next
             last = check
@@ -509,13 +509,13 @@ Partial Friend NotInheritable Class VoteForm
             End If
 
             SetStatus("投票の確認画面を開いています…", Theme.DimColor)
-            Dim confirmRun = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.OpenConfirm)
+            Dim confirmRun = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Confirm)
             last = confirmRun
-            If confirmRun.State = CartScriptState.VoteDisabled Then
+            If confirmRun.State = CartScriptState.Disabled Then
                 RaiseEvent LogMessage(Me, "[投票サイト] 「投 票」が押せない状態だったので、画面を開き直してもう一度押します。")
                 Dim again = Await PostRaceAsync(race)
                 If again >= 0 AndAlso (Await WaitForVotePageAsync(race, again)) IsNot Nothing Then
-                    confirmRun = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.OpenConfirm)
+                    confirmRun = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Confirm)
                     last = confirmRun
                 End If
             End If
@@ -524,12 +524,12 @@ Partial Friend NotInheritable Class VoteForm
             ' This polls up to 15 s. The latest Confirm read is kept, but polling goes on
             ' until a positive total is readable. A confirm page with no total can therefore
             ' come out of the loop and fail the Auto check below.
-            If confirmRun.State = CartScriptState.Opening OrElse confirmRun.State = CartScriptState.Confirm Then
+            If confirmRun.State = CartScriptState.Clicked OrElse confirmRun.State = CartScriptState.ConfirmScreen Then
                 For i = 1 To 60
                     Await Task.Delay(250)
                     If IsDisposed Then Return Failed("投票サイトの画面が閉じられました。")
-                    Dim shown = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Read)
-                    If shown.State = CartScriptState.Confirm Then
+                    Dim shown = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Check)
+                    If shown.State = CartScriptState.ConfirmScreen Then
                         confirm = shown
                         If shown.TotalYen.HasValue AndAlso shown.TotalYen.Value > 0 Then Exit For
                     End If
@@ -544,7 +544,7 @@ Partial Friend NotInheritable Class VoteForm
                 SaveDiagnostics("confirm", confirmRun)
                 ' Outside Manual mode, not reaching the confirm page is a failure. Manual mode
                 ' reports the list as Prepared.
-                If mode <> VoteMode.Manual Then Return Failed(message)
+                If mode <> VoteMode.PrepareOnly Then Return Failed(message)
                 ' Long is capped at Integer.MaxValue before CInt, so a very large total cannot
                 ' overflow.
                 Return New BetPrepareResult() With {.Status = LedgerStatus.Prepared, .TotalYen = CInt(Math.Min(total, Integer.MaxValue)), .Message = "投票サイトの買い目リストに入力（投票はしていません）"}
@@ -569,7 +569,7 @@ Partial Friend NotInheritable Class VoteForm
                 End Try
             End If
 
-            If mode <> VoteMode.Manual Then
+            If mode <> VoteMode.PrepareOnly Then
                 ' Auto and Test only go ahead when the confirm page's total equals the app's
                 ' total exactly. In these modes the list was always replaced, so leftover
                 ' items cannot make the totals match.
@@ -582,7 +582,7 @@ Partial Friend NotInheritable Class VoteForm
                     ' In Auto mode the exception may come after OK was pressed, so the result
                     ' is Uncertain rather than Failed. Test mode never presses OK, so it can
                     ' only fail.
-                    If mode = VoteMode.Auto Then Return Uncertain(String.Format("投票の途中で投票サイトの画面を操作できなくなりました: {0}", ex.Message))
+                    If mode = VoteMode.Submit Then Return Uncertain(String.Format("投票の途中で投票サイトの画面を操作できなくなりました: {0}", ex.Message))
                     Return Failed(String.Format("投票サイトの画面を操作できませんでした: {0}", ex.Message))
                 End Try
             End If
@@ -600,9 +600,9 @@ Partial Friend NotInheritable Class VoteForm
         Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is COMException
             Return Failed(String.Format("投票サイトの画面を操作できませんでした: {0}", ex.Message))
         Finally
-            ' Whatever path returns, a ScriptError from the last script run is saved for
+            ' Whatever path returns, an Error from the last script run is saved for
             ' diagnosis.
-            If last IsNot Nothing AndAlso last.State = CartScriptState.ScriptError Then
+            If last IsNot Nothing AndAlso last.State = CartScriptState.Error Then
                 SaveDiagnostics("error", last)
             End If
             _filling = False
@@ -627,9 +627,9 @@ Partial Friend NotInheritable Class VoteForm
             ' can log in and retry.
             If _site.IsLoginPage(current) Then Return Nothing
             If Not _site.IsVotePage(current) Then Continue For
-            seen = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Read)
+            seen = Await RunCartAsync(race, Array.Empty(Of CartItem)(), VoteCartScript.CartMode.Check)
             Select Case seen.State
-                Case CartScriptState.Ready, CartScriptState.Confirm
+                Case CartScriptState.Ready, CartScriptState.ConfirmScreen
                     Return seen
                 Case CartScriptState.OtherRace
                     ' OtherRace is accepted only after 40 polls (about 10 s). A page that is
@@ -648,9 +648,9 @@ Partial Friend NotInheritable Class VoteForm
             ' The local time goes to the script as yyyyMMddHHmm with invariant digits.
             json = Await _web.ExecuteScriptAsync(VoteCartScript.Build(_site, race, items, mode, DateTime.Now.ToString("yyyyMMddHHmm", CultureInfo.InvariantCulture)))
         Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is COMException
-            ' Script failures become Unavailable instead of throwing, so callers only branch
+            ' Script failures become Error instead of throwing, so callers only branch
             ' on State.
-            Return New CartScriptResult() With {.State = CartScriptState.Unavailable}
+            Return New CartScriptResult() With {.State = CartScriptState.Error}
         End Try
         Return VoteCartScript.Parse(json)
     End Function
@@ -659,32 +659,32 @@ Partial Friend NotInheritable Class VoteForm
         Try
             Return VoteSubmitScript.Parse(Await _web.ExecuteScriptAsync(VoteSubmitScript.Build(_site, action, expectedYen)))
         Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is COMException
-            Return New SubmitScriptResult() With {.State = SubmitScriptState.Unavailable}
+            Return New SubmitScriptResult() With {.State = SubmitScriptState.Waiting}
         End Try
     End Function
 
     ''' <summary>確認画面で「投票」→「OK」を押し、受付の画面を確かめる（動作確認モードでは「キャンセル」する）。</summary>
     Private Async Function SubmitAsync(race As RaceKey, items As IReadOnlyList(Of CartItem), total As Long, mode As VoteMode) As Task(Of BetPrepareResult)
-        Dim r = Await RunSubmitAsync(SubmitAction.Read)
+        Dim r = Await RunSubmitAsync(SubmitAction.State)
         For i = 1 To 8
             ' This polls up to 8 more times (about 2 s) until the confirm page shows a
             ' 4-character PIN in its field.
-            If r.State = SubmitScriptState.ConfirmPage AndAlso r.PinLength = 4 Then Exit For
+            If r.State = SubmitScriptState.Confirm AndAlso r.PinLength = 4 Then Exit For
             Await Task.Delay(250)
-            r = Await RunSubmitAsync(SubmitAction.Read)
+            r = Await RunSubmitAsync(SubmitAction.State)
         Next
-        If r.State <> SubmitScriptState.ConfirmPage Then Return Failed(String.Format("投票の確認画面を読めませんでした（{0}）。投票はしていません。", r.State))
+        If r.State <> SubmitScriptState.Confirm Then Return Failed(String.Format("投票の確認画面を読めませんでした（{0}）。投票はしていません。", r.State))
         If r.PinLength <> 4 Then Return Failed("確認画面の暗証番号の欄に、暗証番号（4桁）を入れられませんでした。投票はしていません。")
 
         SetStatus(String.Format("{0}: 「投票」を押します…", race.DisplayName), Theme.DimColor)
-        r = Await RunSubmitAsync(SubmitAction.ClickVote)
+        r = Await RunSubmitAsync(SubmitAction.Vote)
         If r.State <> SubmitScriptState.VoteClicked Then Return Failed(String.Format("確認画面の「投票」を押せませんでした（{0}）。投票はしていません。", r.State))
         ' After the Vote click, this waits up to 40 × 250 ms = 10 s for either the amount
         ' dialog or an alert.
         For i = 1 To 40
             Await Task.Delay(250)
             If IsDisposed Then Return Failed("投票サイトの画面が閉じられました。投票はしていません。")
-            r = Await RunSubmitAsync(SubmitAction.Read)
+            r = Await RunSubmitAsync(SubmitAction.State)
             If r.ConfirmOpen OrElse r.AlertOpen Then Exit For
         Next
         If r.AlertOpen Then
@@ -700,23 +700,23 @@ Partial Friend NotInheritable Class VoteForm
             Return Failed(String.Format("確認の金額（{0}）が、入れた買い目の合計 {1:#,0}円 と違うため、投票しませんでした。", r.ConfirmText, total))
         End If
 
-        If mode = VoteMode.Test Then
+        If mode = VoteMode.DryRun Then
             Await RunSubmitAsync(SubmitAction.Cancel)
             Dim message = String.Format("{0}: 動作確認 — 暗証番号を入れて「投票」を押し、確認の金額（{1:#,0}円）を確かめて「キャンセル」しました（投票はしていません）。", race.DisplayName, total)
             SetStatus(message, Theme.AccentColor)
             RaiseEvent LogMessage(Me, "[投票サイト] " & message)
-            Return New BetPrepareResult() With {.Status = LedgerStatus.Tested, .TotalYen = CInt(Math.Min(total, Integer.MaxValue)), .Message = String.Format("動作確認: 「投票」まで押して確認の金額（{0:#,0}円）を確かめ、「キャンセル」しました（投票はしていません）", total)}
+            Return New BetPrepareResult() With {.Status = LedgerStatus.DryRun, .TotalYen = CInt(Math.Min(total, Integer.MaxValue)), .Message = String.Format("動作確認: 「投票」まで押して確認の金額（{0:#,0}円）を確かめ、「キャンセル」しました（投票はしていません）", total)}
         End If
 
         ' The expected total goes with the OK click so the script can refuse with
         ' AmountMismatch instead of pressing OK. This is a second check on top of the one just
         ' above.
-        r = Await RunSubmitAsync(SubmitAction.ClickOk, total)
-        If r.State = SubmitScriptState.AmountMismatch Then
+        r = Await RunSubmitAsync(SubmitAction.Ok, total)
+        If r.State = SubmitScriptState.Mismatch Then
             Await RunSubmitAsync(SubmitAction.Cancel)
             Return Failed(String.Format("確認の金額（{0}）が、入れた買い目の合計 {1:#,0}円 と違うため、投票しませんでした。", r.ConfirmText, total))
         End If
-        If r.State <> SubmitScriptState.OkClicked Then Return Failed(String.Format("確認の「OK」を押せませんでした（{0}）。投票はしていません。", r.State))
+        If r.State <> SubmitScriptState.Submitted Then Return Failed(String.Format("確認の「OK」を押せませんでした（{0}）。投票はしていません。", r.State))
         RaiseEvent LogMessage(Me, String.Format("[投票サイト] {0}: 「OK」を押しました（{1}点 計{2:#,0}円）。受付の画面を待っています…", race.DisplayName, items.Count, total))
         SetStatus(String.Format("{0}: 投票しています…", race.DisplayName), Theme.DimColor)
 
@@ -725,9 +725,9 @@ Partial Friend NotInheritable Class VoteForm
         For i = 1 To 120
             Await Task.Delay(250)
             If IsDisposed Then Return Uncertain("「OK」を押したあと、投票サイトの画面が閉じられました。")
-            r = Await RunSubmitAsync(SubmitAction.Read)
+            r = Await RunSubmitAsync(SubmitAction.State)
             Select Case r.State
-                Case SubmitScriptState.ConfirmPage
+                Case SubmitScriptState.Confirm
                     If r.AlertOpen Then
                         Dim rejected = r.AlertText
                         Await RunSubmitAsync(SubmitAction.CloseAlert)
@@ -735,15 +735,15 @@ Partial Friend NotInheritable Class VoteForm
                         ' cannot lock the account.
                         Return Failed(String.Format("投票サイトが投票を受け付けませんでした: {0}（暗証番号の誤りは、ロックを避けるため自動ではやり直しません）", rejected))
                     End If
-                Case SubmitScriptState.ErrorPage
+                Case SubmitScriptState.WrongPage
                     errorPages += 1
                     ' Error pages are counted across all polls, not in a row. Eight sightings
                     ' (about 2 s) mark the vote as Uncertain, because OK has already been
                     ' pressed.
                     If errorPages >= 8 Then Return Uncertain("「OK」を押したあと、投票サイトがエラーの画面に移りました。")
-                Case SubmitScriptState.Accepted
+                Case SubmitScriptState.Result
                     Dim outcome = VoteSubmitScript.Evaluate(r, items.Count, total)
-                    If outcome.Status = LedgerStatus.Placed Then
+                    If outcome.Status = LedgerStatus.Confirmed Then
                         Dim placed = String.Format("{0}: 投票しました（成立）。{1}", race.DisplayName, outcome.Message)
                         SetStatus(placed, Theme.AccentColor)
                         RaiseEvent LogMessage(Me, "[投票サイト] " & placed)
@@ -859,7 +859,7 @@ Partial Friend NotInheritable Class VoteForm
         Dim reachedSite = False
         Try
             Dim script = VoteLoginScript.Build(_site, cred)
-            Dim loginState = LoginScriptState.Pending
+            Dim loginState = LoginScriptState.Waiting
             ' The login script is re-run every 300 ms, up to 40 times (about 12 s), while it
             ' reports Pending.
             For i = 1 To 40
@@ -871,11 +871,11 @@ Partial Friend NotInheritable Class VoteForm
                     Return
                 End If
                 loginState = VoteLoginScript.ParseState(Await _web.ExecuteScriptAsync(script))
-                If loginState <> LoginScriptState.Pending Then Exit For
+                If loginState <> LoginScriptState.Waiting Then Exit For
                 Await Task.Delay(300)
             Next
             ' Gone ends the attempt without marking a failure.
-            If loginState = LoginScriptState.Gone Then Return
+            If loginState = LoginScriptState.WrongPage Then Return
             If loginState <> LoginScriptState.Submitted Then
                 Fail("ログインの画面を読み取れませんでした（サイトの作りが変わった可能性があります）。この画面で手で入れてログインしてください。")
                 Return

@@ -61,7 +61,7 @@ Friend NotInheritable Class VoteSiteAssistant
         Dim result = Await form.FillCartAsync(race, items, mode)
         ' 処理が済んだら VoteForm を閉じる。
         ' 少し待ってから閉じる。
-        If mode = VoteMode.FillCartOnly AndAlso result IsNot Nothing AndAlso result.Status = LedgerStatus.Fill Then
+        If mode = VoteMode.Submit AndAlso result IsNot Nothing AndAlso result.Status = LedgerStatus.Confirmed Then
             ' This is not awaited, so the result returns at once and the form closes about 1.5
             ' seconds later.
             CloseAfterPurchase(form)
