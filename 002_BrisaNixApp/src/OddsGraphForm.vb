@@ -82,6 +82,7 @@ Friend NotInheritable Class OddsGraphForm
         p.Legend.BackgroundColor = C(Theme.RaisedColor)
         p.Legend.FontColor = C(Theme.TextColor)
         p.Legend.OutlineColor = C(Theme.BorderColor)
+        p.ShowLegend(ScottPlot.Edge.Right)
         p.Font.Set("Yu Gothic UI")
     End Sub
 
@@ -169,7 +170,6 @@ Friend NotInheritable Class OddsGraphForm
             p.Axes.Left.TickGenerator = gen
         End If
 
-        p.ShowLegend(ScottPlot.Edge.Right)
         ' Autoscaling runs after every plottable, including the deadline line, has been added.
         p.Axes.AutoScale()
         _plot.Refresh()
