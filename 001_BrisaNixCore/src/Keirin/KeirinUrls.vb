@@ -7,16 +7,45 @@ Namespace Keirin
     ''' </summary>
     Public Module KeirinUrls
 
-        Public Const BaseUrl As String = "https://keirin.jp"
+        Public Const DefaultBaseUrl As String = "https://keirin.jp"
+
+        ''' <summary>この環境変数が設定されていれば、公式サイトの代わりにその origin を使う（検証用）。</summary>
+        Public Const BaseUrlVariable As String = "BRISANIX_KEIRIN_SITE"
+
+        ''' <summary>公式サイトの origin。優先度: 環境変数 → 既定値。</summary>
+        Public ReadOnly Property BaseUrl As String
+            Get
+                Dim env = Environment.GetEnvironmentVariable(BaseUrlVariable)
+                ' A variable that is set but blank is ignored. A trailing "/" is dropped, as every path
+                ' below starts with one.
+                If Not String.IsNullOrWhiteSpace(env) Then Return env.Trim().TrimEnd("/"c)
+                Return DefaultBaseUrl
+            End Get
+        End Property
 
         ''' <summary>
-        ''' These repeat the BaseUrl text rather than deriving from it, so changing BaseUrl does not
-        ''' move them.
+        ''' These derive from BaseUrl on every read, so every URL built here follows the variable.
         ''' </summary>
-        Public ReadOnly TopPage As String = "https://keirin.jp/pc/top"
-        Public ReadOnly JsonApi As String = "https://keirin.jp/pc/json"
-        Public ReadOnly RacePage As String = "https://keirin.jp/pc/racelive"
-        Public ReadOnly StreamPageBase As String = "https://keirin.jp/pc/racestream"
+        Public ReadOnly Property TopPage As String
+            Get
+                Return BaseUrl & "/pc/top"
+            End Get
+        End Property
+        Public ReadOnly Property JsonApi As String
+            Get
+                Return BaseUrl & "/pc/json"
+            End Get
+        End Property
+        Public ReadOnly Property RacePage As String
+            Get
+                Return BaseUrl & "/pc/racelive"
+            End Get
+        End Property
+        Public ReadOnly Property StreamPageBase As String
+            Get
+                Return BaseUrl & "/pc/racestream"
+            End Get
+        End Property
 
         ''' <summary>
         ''' Live-stream page URL for a race. bkcd is the zero-padded 2-digit
