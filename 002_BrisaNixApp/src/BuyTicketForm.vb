@@ -1341,7 +1341,7 @@ Friend NotInheritable Class BuyTicketForm
         If _ledgerLine.Text <> lineText Then _ledgerLine.Text = lineText
     End Sub
 
-    Private Shared Function StatusName(status As LedgerStatus) As String
+    Friend Shared Function StatusName(status As LedgerStatus) As String
         Select Case status
             Case LedgerStatus.Confirmed : Return "成立"
             Case LedgerStatus.Unknown : Return "要確認"
