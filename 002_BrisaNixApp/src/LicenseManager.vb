@@ -13,6 +13,18 @@ Friend Module LicenseManager
 
     Friend Property Current As LicenseDecision
 
+    ''' <summary>この環境変数が設定されていれば、ライセンス確認の URL としてそちらを使う。</summary>
+    Friend Const LicenseUrlVariable As String = "BRISANIX_LICENSE_URL"
+
+    ''' <summary>ライセンス確認の URL。優先度: 環境変数 → 既定値。</summary>
+    Friend ReadOnly Property LicenseUrl As String
+        Get
+            Dim env = Environment.GetEnvironmentVariable(LicenseUrlVariable)
+            If Not String.IsNullOrWhiteSpace(env) Then Return env.Trim()
+            Return "https://licensing.example/keirin/api/license.php"
+        End Get
+    End Property
+
     ''' <summary>この PC を表す安定コード。</summary>
     Friend ReadOnly Property HardwareId As String
         Get
@@ -34,9 +46,12 @@ Friend Module LicenseManager
                 End Try
                 ' SHA-256 of "value|machine name|BrisaNix" gives 32 bytes, stored as 64
                 ' lowercase hex characters.
-                Dim digest = SHA256.HashData(
-                    Encoding.UTF8.GetBytes($"{machineGuid}|{Environment.MachineName}|BrisaNix"))
-                id = Convert.ToHexString(digest).ToLowerInvariant()
+                Dim digest As Byte()
+                Using sha = SHA256.Create()
+                    digest = sha.ComputeHash(
+                        Encoding.UTF8.GetBytes($"{machineGuid}|{Environment.MachineName}|BrisaNix"))
+                End Using
+                id = BitConverter.ToString(digest).Replace("-", "").ToLowerInvariant()
             End If
             Return id
         End Get
@@ -102,7 +117,7 @@ Friend Module LicenseManager
                 response = Await LicenseClient.CheckAsync(
                     http, HardwareId, settings.License.Key,
                     AppVersion.ToDisplay(AppUpdate.CurrentVersion),
-                    ct, "https://licensing.example/keirin/api/license.php").ConfigureAwait(False)
+                    ct, LicenseUrl).ConfigureAwait(False)
             End Using
         Catch ex As Net.Http.HttpRequestException
         Catch ex As Threading.Tasks.TaskCanceledException

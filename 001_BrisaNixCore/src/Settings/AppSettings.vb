@@ -82,6 +82,12 @@ Namespace Settings
     ''' <summary>ライセンスの設定と、最後にサーバーが認めた内容。</summary>
     Public NotInheritable Class LicenseSettings
         Public Property Key As String = ""
+        ''' <summary>最後のサーバーの答えが使用を認めたか。オフラインのときはこの記録で判定する。</summary>
+        Public Property Granted As Boolean
+        ''' <summary>その答えがお試しの許可か。</summary>
+        Public Property GrantedTrial As Boolean
+        ''' <summary>その答えの有効期限。Nothing なら期限なし。</summary>
+        Public Property GrantedExpires As Date?
     End Class
 
 End Namespace
