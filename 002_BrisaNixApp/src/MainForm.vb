@@ -101,6 +101,7 @@ Partial Friend NotInheritable Class MainForm
 
     Public Sub New()
         _settings = SettingsStore.Load(Nothing)
+        RaceDisplay.CurrentSettings = _settings
         ' The client is built first because the monitor, racer info and results services all take
         ' it, and the results collector takes _results, so this order must hold.
         _client = New KeirinClient(_clock, _settings.Monitor.MaxConcurrentRequests, Nothing) With {
