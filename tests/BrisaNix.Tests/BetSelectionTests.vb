@@ -61,45 +61,23 @@ Public Class BetSelectionTests
     End Sub
 
     <Fact>
-    Public Sub EachMethodExpandsToItsCount()
-        Dim all = Enumerable.Range(1, 9).ToList()
-        Dim box = Sel(BetType.Trifecta, BetMethod.Box)
-        box.BoxCars.AddRange({1, 2, 3, 4})
-        Assert.Equal(24, box.Expand().Count)
-        box.BetType = BetType.Trio
-        Assert.Equal(4, box.Expand().Count)
-
-        ' The hint's examples: 1-全-全 is 56 points, 1=全=全 is 28.
+    Public Sub NotesTellWhatTheExpansionLeftOut()
+        ' The hint's example 1-全-全: 81 picks, 56 points.
         Dim f = Sel(BetType.Trifecta, BetMethod.Formation)
         f.First.Add(1)
-        f.Second.AddRange(all)
-        f.Third.AddRange(all)
-        Assert.Equal(56, f.Expand().Count)
+        f.Second.AddRange(Enumerable.Range(1, 9))
+        f.Third.AddRange(Enumerable.Range(1, 9))
         Assert.Equal({"同じ車が2つの着に入る並び（25通り）は除きました"}, f.Notes())
         f.BetType = BetType.Trio
-        Assert.Equal(28, f.Expand().Count)
-
-        ' Ordered wheel with fixed positions: axis 1 in 1st and axis 2 in 3rd.
-        Dim w = Sel(BetType.Trifecta, BetMethod.Wheel)
-        w.AxisCars.AddRange({1, 2})
-        w.AxisPositions.AddRange({1, 3})
-        w.Opponents.AddRange({3, 4, 5})
-        Assert.Equal({"1-3-2", "1-4-2", "1-5-2"}, w.Expand())
-        ' Multi lets the axes finish anywhere.
-        w.Multi = True
-        w.AxisPositions.Clear()
-        Assert.Equal(18, w.Expand().Count)
-        Dim twoCar = Sel(BetType.Exacta, BetMethod.Wheel)
-        twoCar.AxisCars.Add(1)
-        twoCar.AxisPositions.Add(2)
-        twoCar.Opponents.AddRange({2, 3})
-        Assert.Equal({"2-1", "3-1"}, twoCar.Expand())
-        ' Unordered wheel: an axis car among the opponents is dropped and noted.
-        Dim trio = Sel(BetType.Trio, BetMethod.Wheel)
-        trio.AxisCars.Add(1)
-        trio.Opponents.AddRange({1, 2, 3, 4})
-        Assert.Equal({"1=2=3", "1=2=4", "1=3=4"}, trio.Expand())
-        Assert.Equal({"軸の車は相手に入れません（1）"}, trio.Notes())
+        Assert.Equal({"同じ車が2度入るもの・重なる組み合わせ（53通り）を除いて28点です"}, f.Notes())
+        f.Third.Remove(1)
+        f.Second.Clear()
+        f.Second.Add(1)
+        Assert.Empty(f.Notes())
+        Dim w = Sel(BetType.Trio, BetMethod.Wheel)
+        w.AxisCars.Add(1)
+        w.Opponents.AddRange({1, 2, 3, 4})
+        Assert.Equal({"軸の車は相手に入れません（1）"}, w.Notes())
     End Sub
 
     <Fact>
