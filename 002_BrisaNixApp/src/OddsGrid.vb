@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports BrisaNix.Core.Monitoring
 
 ''' <summary>
 ''' オッズ表。人気・組番・オッズと変化率を並べ、下落 TOP の行を色で目立たせる。

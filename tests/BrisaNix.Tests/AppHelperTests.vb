@@ -1,6 +1,7 @@
 Imports System.Windows.Forms
 Imports BrisaNix.App
 Imports BrisaNix.Core.Models
+Imports BrisaNix.Core.Monitoring
 Imports BrisaNix.Core.Settings
 
 Public Class AppHelperTests

@@ -4,7 +4,7 @@ Imports BrisaNix.Core.Settings
 Namespace Monitoring
 
     ''' <summary>オッズ表の1行（組番ごとの変化率と、下落 TOP の順位）。</summary>
-    Public NotInheritable Class TopMoverRow
+    Public NotInheritable Class OddsRow
         Public Property Popularity As Integer
         Public Property Combination As String = ""
         Public Property Odds As OddsValue
@@ -27,8 +27,8 @@ Namespace Monitoring
 
         ''' <summary>series(index) の人気順の行。変化率は series(index) より前の値と比べる。</summary>
         Public Function BuildRows(series As IReadOnlyList(Of OddsSnapshot), index As Integer,
-                                  thresholds As MoverSettings) As IReadOnlyList(Of TopMoverRow)
-            Dim rows As New List(Of TopMoverRow)
+                                  thresholds As MoverSettings) As IReadOnlyList(Of OddsRow)
+            Dim rows As New List(Of OddsRow)
             If series Is Nothing OrElse index < 0 OrElse index >= series.Count Then Return rows
             Dim current = series(index)
             Dim previous = If(index > 0, series(index - 1), Nothing)
@@ -38,7 +38,7 @@ Namespace Monitoring
                 LastOrDefault(Function(s) s.FetchedAt <= current.FetchedAt - FiveMinutes)
 
             For Each r In current.Ranked()
-                Dim row As New TopMoverRow With {
+                Dim row As New OddsRow With {
                     .Popularity = r.Popularity, .Combination = r.Combination, .Odds = r.Odds,
                     .PrevPct = Change(previous, r), .FiveMinPct = Change(fiveAgo, r), .StartPct = Change(first, r)}
                 Select Case thresholds.TopBasis
