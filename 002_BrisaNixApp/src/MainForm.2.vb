@@ -64,8 +64,9 @@ Partial Friend NotInheritable Class MainForm
                                        ApplyFold()
                                    End Sub
         Dim liveBar As New Panel With {.Dock = DockStyle.Top, .Height = 26}
-        liveBar.Controls.Add(_autoLive)
+        ' The button goes first, so it stays on top of the check box's long text.
         liveBar.Controls.Add(_foldTop)
+        liveBar.Controls.Add(_autoLive)
         _liveBar = liveBar
 
         For Each lp In {_liveTop, _liveBottom}

@@ -83,7 +83,7 @@ Friend NotInheritable Class OddsGraphForm
         p.Legend.FontColor = C(Theme.TextColor)
         p.Legend.OutlineColor = C(Theme.BorderColor)
         p.ShowLegend(ScottPlot.Edge.Right)
-        p.Font.Set("Yu Gothic UI")
+        p.Font.Set(Theme.UiFont.Name)
     End Sub
 
     ''' <summary>履歴を読み直してグラフに反映します。</summary>

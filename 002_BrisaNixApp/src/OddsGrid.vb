@@ -48,7 +48,8 @@ Friend NotInheritable Class OddsGrid : Inherits DataGridView
         RowCount = _rows.Count
         ' Moving the current cell can change the selection, so it goes first and the selection after.
         Dim currentIndex = _rows.FindIndex(Function(r) r.Combination = current)
-        If currentIndex >= 0 Then CurrentCell = Rows(currentIndex).Cells(1)
+        ' Set without scrolling it into view: Mono cannot scroll back through FirstDisplayedScrollingRowIndex.
+        If currentIndex >= 0 Then SetCurrentCellAddressCore(1, currentIndex, True, False, False)
         ClearSelection()
         For i = 0 To _rows.Count - 1
             If keep.Contains(_rows(i).Combination) Then Rows(i).Selected = True
