@@ -343,9 +343,10 @@ Namespace Monitoring
             Dim now = _clock.Now
             SyncLock _gate
                 Dim race As RaceInfo = Nothing
-                ' The focused race and bet type first, until its odds are final.
+                ' The focused race and bet type first, until its odds are final; long past the deadline only until some are read.
                 If _focusRace.HasValue AndAlso state.Races.TryGetValue(_focusRace.Value, race) AndAlso
-                   race.Status <> RaceSaleStatus.Cancelled AndAlso now < race.Deadline + FinalWait Then
+                   race.Status <> RaceSaleStatus.Cancelled AndAlso
+                   (now < race.Deadline + FinalWait OrElse state.History.Latest(race.Key, _focusBetType) Is Nothing) Then
                     Dim job = DueJob(state, race.Key, {_focusBetType}, FocusInterval, now)
                     If job.HasValue Then Return job
                 End If
