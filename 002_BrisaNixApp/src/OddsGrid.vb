@@ -45,6 +45,8 @@ Friend NotInheritable Class OddsGrid : Inherits DataGridView
         Dim firstShown = FirstDisplayedScrollingRowIndex
 
         _rows = If(items, New List(Of OddsRow)())
+        ' Cleared first, so that a shorter list cannot move it to its last row and scroll there (Mono does).
+        SetCurrentCellAddressCore(-1, -1, True, False, False)
         RowCount = _rows.Count
         ' Moving the current cell can change the selection, so it goes first and the selection after.
         Dim currentIndex = _rows.FindIndex(Function(r) r.Combination = current)
