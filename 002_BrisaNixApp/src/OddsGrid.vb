@@ -46,10 +46,13 @@ Friend NotInheritable Class OddsGrid : Inherits DataGridView
         Dim firstShown = FirstDisplayedScrollingRowIndex
 
         _rows = If(items, New List(Of OddsRow)())
+        ' Cleared first, so that a shorter list cannot move it to its last row and scroll there (Mono does).
+        SetCurrentCellAddressCore(-1, -1, True, False, False)
         RowCount = _rows.Count
         ' Moving the current cell can change the selection, so it goes first and the selection after.
         Dim currentIndex = _rows.FindIndex(Function(r) r.Combination = current)
-        If currentIndex >= 0 Then CurrentCell = Rows(currentIndex).Cells(1)
+        ' Set without scrolling it into view: Mono cannot scroll back through FirstDisplayedScrollingRowIndex.
+        If currentIndex >= 0 Then SetCurrentCellAddressCore(1, currentIndex, True, False, False)
         ClearSelection()
         For i = 0 To _rows.Count - 1
             If keep.Contains(_rows(i).Combination) Then Rows(i).Selected = True
