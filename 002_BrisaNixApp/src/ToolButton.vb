@@ -15,7 +15,7 @@ Friend NotInheritable Class ToolButton : Inherits Button
         Font = If(kind = ToolButtonKind.Primary, Theme.UiFontBold, Theme.UiFont)
         Cursor = Cursors.Hand
         TabStop = False
-        Size = New Size(Math.Max(64, TextRenderer.MeasureText(caption, Font).Width + 28), 34)
+        Size = New Size(Math.Max(44, TextRenderer.MeasureText(caption, Font).Width + 12), 34)
     End Sub
 
     Protected Overrides Sub OnMouseEnter(e As EventArgs)
