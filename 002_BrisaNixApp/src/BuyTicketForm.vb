@@ -1341,15 +1341,8 @@ Friend NotInheritable Class BuyTicketForm
         If _ledgerLine.Text <> lineText Then _ledgerLine.Text = lineText
     End Sub
 
-    Friend Shared Function StatusName(status As LedgerStatus) As String
-        Select Case status
-            Case LedgerStatus.Confirmed : Return "成立"
-            Case LedgerStatus.Unknown : Return "要確認"
-            Case LedgerStatus.DryRun : Return "動作確認"
-            Case LedgerStatus.Prepared : Return "入力のみ"
-            Case LedgerStatus.Failed : Return "失敗"
-            Case Else : Return status.ToString()
-        End Select
+    Private Shared Function StatusName(status As LedgerStatus) As String
+        Return PurchaseService.StatusName(status)
     End Function
 
     Private Sub UpdateRaceLabel()

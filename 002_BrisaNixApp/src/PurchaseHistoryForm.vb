@@ -109,7 +109,7 @@ Friend NotInheritable Class PurchaseHistoryForm
                 $"{entry.Combinations.Count}点",
                 $"{entry.UnitYen:#,0}円",
                 $"{entry.TotalYen:#,0}円",
-                BuyTicketForm.StatusName(entry.Status),
+                PurchaseService.StatusName(entry.Status),
                 judge)
             Dim row = _grid.Rows(index)
             row.Tag = entry.Race

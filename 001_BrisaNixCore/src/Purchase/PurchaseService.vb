@@ -163,7 +163,8 @@ Namespace Purchase
             End Select
         End Function
 
-        Private Shared Function StatusName(status As LedgerStatus) As String
+        ''' <summary>台帳の状態の表示名（成立・要確認・動作確認・入力のみ・失敗）。</summary>
+        Public Shared Function StatusName(status As LedgerStatus) As String
             Select Case status
                 Case LedgerStatus.Confirmed : Return "成立"
                 Case LedgerStatus.Unknown : Return "要確認"
