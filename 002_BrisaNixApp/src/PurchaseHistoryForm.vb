@@ -91,13 +91,8 @@ Friend NotInheritable Class PurchaseHistoryForm
                 Dim hits = Judger.JudgeEntry(entry, result).ToList()
                 hit = hits.Count > 0
                 judge = If(hit, "的中！ " & String.Join("、", hits), $"はずれ（結果 {result.OrderText}）")
-                ' The returned amount is the payout per 100 yen times the unit, for each hit
-                ' combination; entries that were not bought return nothing.
-                If hit AndAlso entry.CountsAsSpent Then
-                    returned += result.PayoutsOf(entry.BetType).
-                        Where(Function(p) entry.Combinations.Contains(p.Combination)).
-                        Sum(Function(p) CLng(p.PayoutYen) * entry.UnitYen \ 100)
-                End If
+                ' Entries that were not bought return nothing.
+                returned += Judger.HitPayouts(entry, result).Sum(Function(p) Judger.ReturnYen(entry, p))
             End If
             If entry.CountsAsSpent Then spent += entry.TotalYen
 

@@ -11,10 +11,19 @@ Namespace Results
         ''' はずれ・買えていない記録（失敗・動作確認）は空。
         ''' </summary>
         Public Function JudgeEntry(entry As LedgerEntry, result As RaceResult) As IEnumerable(Of String)
-            If entry Is Nothing OrElse result Is Nothing OrElse Not entry.CountsAsSpent Then Return Array.Empty(Of String)()
-            Return (From p In result.PayoutsOf(entry.BetType)
-                    Where entry.Combinations.Contains(p.Combination)
-                    Select $"{BetTypeInfo.DisplayName(entry.BetType)} {p.Combination} {CLng(p.PayoutYen) * entry.UnitYen \ 100:#,0}円").ToList()
+            Return HitPayouts(entry, result).
+                Select(Function(p) $"{BetTypeInfo.DisplayName(entry.BetType)} {p.Combination} {ReturnYen(entry, p):#,0}円").ToList()
+        End Function
+
+        ''' <summary>当たった払戻の行。はずれ・買えていない記録（失敗・動作確認）は空。</summary>
+        Public Function HitPayouts(entry As LedgerEntry, result As RaceResult) As IReadOnlyList(Of PayoutEntry)
+            If entry Is Nothing OrElse result Is Nothing OrElse Not entry.CountsAsSpent Then Return Array.Empty(Of PayoutEntry)()
+            Return result.PayoutsOf(entry.BetType).Where(Function(p) entry.Combinations.Contains(p.Combination)).ToList()
+        End Function
+
+        ''' <summary>1点の金額で買ったときの払戻（100円あたりの配当 × 1点の金額 ÷ 100）。</summary>
+        Public Function ReturnYen(entry As LedgerEntry, payout As PayoutEntry) As Long
+            Return CLng(payout.PayoutYen) * entry.UnitYen \ 100
         End Function
 
     End Module
