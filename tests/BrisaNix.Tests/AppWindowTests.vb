@@ -218,6 +218,14 @@ Public Class MainWindowTests
         Assert.True(WaitUntil(Function() form.IsDisposed), "the main window did not close")
     End Sub
 
+    ''' <summary>Chooses venue 22's race of the day before, as the results window does: the stand-in has finished its first races at any hour.</summary>
+    Private Shared Function ChooseYesterday(form As MainForm, raceNo As Integer) As RaceKey
+        Dim key As New RaceKey(Field(Of IClock)(form, "_clock").Now.Date.AddDays(-1), 22, raceNo)
+        CallPrivate(form, "SelectRaceFromOutside", key)
+        Assert.True(WaitUntil(Function() Field(Of RaceKey?)(form, "_selectedRace").Equals(key)), "the race of the day before was not chosen")
+        Return key
+    End Function
+
     <Fact>
     Public Sub MainWindowFillsWithTheSitesDayFollowsTheNextRaceAndKeepsTheVenueChoice()
         Using New AppSandbox(_site.Url)
@@ -353,6 +361,93 @@ Public Class MainWindowTests
             Assert.True(SettingsStore.Load(Nothing).License.Granted)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub OddsGraphChartsTheTopCombinationsOrTheSelectedRows()
+        Using New AppSandbox(_site.Url)
+            Dim form = StartMain()
+            Dim race = ChooseYesterday(form, 1)
+            Dim monitor = Field(Of OddsMonitor)(form, "_monitor")
+            Dim bt = Field(Of BetType)(form, "_selectedBetType")
+            Dim grid = Field(Of OddsGrid)(form, "_grid")
+            Assert.True(WaitUntil(Function() monitor.History.Series(race, bt).Count > 0 AndAlso grid.RowCount > 2), "the race's odds did not arrive")
+
+            Find(Of ToolButton)(form, "推移グラフ").PerformClick()
+            Dim graph = Field(Of OddsGraphForm)(form, "_graphForm")
+            Assert.StartsWith($"{race.DisplayName}  {BetTypeInfo.DisplayName(bt)}", Field(Of Label)(graph, "_caption").Text)
+            Dim charted = Function() Field(Of ScottPlot.WinForms.FormsPlot)(graph, "_plot").Plot.GetPlottables().
+                OfType(Of ScottPlot.Plottables.Scatter)().Select(Function(line) line.LegendText.Split(" "c)(0)).ToList()
+            ' With no rows chosen: the ten most popular three-car combinations, a line each.
+            Dim latest = monitor.History.Series(race, bt).Last()
+            Assert.Equal(latest.Ranked().Where(Function(r) r.Popularity > 0).Take(10).Select(Function(r) r.Combination), charted())
+
+            grid.ClearSelection()
+            grid.Rows(0).Selected = True
+            grid.Rows(2).Selected = True
+            Dim menu = Field(Of ContextMenuStrip)(form, "_gridMenu")
+            CallPrivate(form, "OnGridMenuOpening", menu, New System.ComponentModel.CancelEventArgs())
+            menu.Items.Cast(Of ToolStripItem)().Single(Function(item) item.Text = "推移グラフを見る").PerformClick()
+            Assert.Equal({0, 2}.Select(Function(i) CStr(grid.Rows(i).Cells(1).Value)), charted())
+            CloseMain(form)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LiveOpensTheVenuesStreamAndTheColumnSwapsItsPanels()
+        Using New AppSandbox(_site.Url)
+            Dim form = StartMain()
+            Dim race = ChooseYesterday(form, 1)
+            Field(Of Button)(form, "_liveRaceButton").PerformClick()
+            Dim live = Field(Of Dictionary(Of Integer, LiveWindow))(form, "_liveWindows")(race.PlaceCode)
+            Dim web = Function() Field(Of Microsoft.Web.WebView2.WinForms.WebView2)(Field(Of LivePanel)(live, "_panel"), "_web")
+            Assert.True(WaitUntil(Function() web()?.Source IsNot Nothing), "the live window opened no page")
+            Assert.Equal($"{_site.Url}/pc/racestream?kday={race.RaceDate:yyyyMMdd}&bkcd={race.PlaceCode}", web().Source.AbsoluteUri)
+
+            ' The column shows the day's last closed races at two venues; the lower panel's button swaps them.
+            Dim races = Function() (Field(Of LivePanel)(form, "_liveTop").Race, Field(Of LivePanel)(form, "_liveBottom").Race)
+            Assert.True(WaitUntil(Function() races().Item1.HasValue AndAlso races().Item2.HasValue), "the live column shows no two races")
+            Dim before = races()
+            Find(Of Button)(Field(Of LivePanel)(form, "_liveBottom"), "▲ 上と入れ替え").PerformClick()
+            ' Still swapped after the next ticks.
+            WaitUntil(Function() False, 1.5)
+            Assert.Equal((before.Item2, before.Item1), races())
+            CloseMain(form)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BetsBoxJudgesTheRecordedBetsByTheResult()
+        Using New AppSandbox(_site.Url)
+            Dim form = StartMain()
+            Dim hitRace = ChooseYesterday(form, 1)
+            Dim missRace As New RaceKey(hitRace.RaceDate, 22, 2)
+            Dim results = Field(Of ResultsService)(form, "_results")
+            Dim paid = Function(key As RaceKey) results.GetResults(key.RaceDate).Where(Function(r) r.Race = key).SelectMany(Function(r) r.PayoutsOf(BetType.Trifecta)).FirstOrDefault()
+            Assert.True(WaitUntil(Function() paid(hitRace) IsNot Nothing AndAlso paid(missRace) IsNot Nothing, 20), "the stand-in's results did not arrive")
+            ' Recorded as the buy window records them, at 300 yen a combination; the reversed order of the winners never wins.
+            Dim ledger = Field(Of PurchaseLedger)(form, "_purchaseLedger")
+            Dim record = Sub(key As RaceKey, combination As String) CallPrivate(ledger, "Append", key.RaceDate, New LedgerEntry With {
+                .Race = key.ToString(), .BetType = BetType.Trifecta, .Combinations = New List(Of String) From {combination},
+                .UnitYen = 300, .TotalYen = 300, .Status = LedgerStatus.Confirmed})
+            Dim reversed = Function(key As RaceKey) String.Join("-", paid(key).Combination.Split("-"c).Reverse())
+            record(hitRace, paid(hitRace).Combination)
+            record(hitRace, reversed(hitRace))
+            record(missRace, reversed(missRace))
+
+            ' Manual live with both panels showing nothing puts the box in their place.
+            Field(Of CheckBox)(form, "_autoLive").Checked = False
+            Field(Of LivePanel)(form, "_liveTop").SelectedVenue = 0
+            Field(Of LivePanel)(form, "_liveBottom").SelectedVenue = 0
+            Dim box = Field(Of TextBox)(form, "_betsBox")
+            Assert.True(WaitUntil(Function() box.Visible AndAlso box.Text.Contains("的中！")), "the bets box did not judge the race")
+            Assert.EndsWith($"的中！ 3連単 {paid(hitRace).Combination} {paid(hitRace).PayoutYen * 3:#,0}円", box.Text)
+
+            CallPrivate(form, "SelectRaceFromOutside", missRace)
+            Assert.True(WaitUntil(Function() box.Text.Contains(reversed(missRace))), "the bets box did not follow the race")
+            Assert.EndsWith(Environment.NewLine & "はずれ", box.Text)
+            CloseMain(form)
+        End Using
+    End Sub
 End Class
 
 <Collection("KeirinSiteVariable")>
@@ -422,6 +517,8 @@ Public Class AppWindowTests
 
                 DoubleClickRow(grid, 2)
                 Assert.Equal({New RaceKey(Day, 35, 4)}, chosen)
+                ' Closed, not only disposed, so that its timer stops as when the user closes it.
+                form.Close()
             End Using
             ' StopAsync resumes on this UI thread, so it is pumped rather than blocked on.
             Dim stopping = collector.StopAsync()
@@ -447,6 +544,7 @@ Public Class AppWindowTests
                 Assert.Equal({"はずれ（結果 3-1-2）", "結果待ち", "はずれ（結果 2-5-7）"}, Enumerable.Range(1, 3).Select(Function(i) Cells(grid, i)(8)))
                 DoubleClickRow(grid, 2)
                 Assert.Equal({New RaceKey(Day, 22, 2)}, chosen)
+                form.Close()
             End Using
         End Using
     End Sub
