@@ -65,7 +65,7 @@ Namespace Microsoft.Web.WebView2.WinForms
             If _source Is Nothing Then Return
             Dim ink = If(DefaultBackgroundColor.GetBrightness() > 0.5F, Color.Black, Color.White)
             TextRenderer.DrawText(e.Graphics, _source.AbsoluteUri, Font, ClientRectangle, ink,
-                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak Or TextFormatFlags.NoPrefix)
         End Sub
 
     End Class
