@@ -420,7 +420,7 @@ Public Class MainWindowTests
         Using New AppSandbox(_site.Url)
             Dim form = StartMain()
             Dim hitRace = ChooseYesterday(form, 1)
-            Dim missRace As New RaceKey(hitRace.RaceDate, 22, 2)
+            Dim missRace As New RaceKey(hitRace.RaceDate, hitRace.PlaceCode, 2)
             Dim results = Field(Of ResultsService)(form, "_results")
             Dim paid = Function(key As RaceKey) results.GetResults(key.RaceDate).Where(Function(r) r.Race = key).SelectMany(Function(r) r.PayoutsOf(BetType.Trifecta)).FirstOrDefault()
             Assert.True(WaitUntil(Function() paid(hitRace) IsNot Nothing AndAlso paid(missRace) IsNot Nothing, 20), "the stand-in's results did not arrive")
