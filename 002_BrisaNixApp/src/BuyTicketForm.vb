@@ -584,6 +584,11 @@ Friend NotInheritable Class BuyTicketForm
                 .Role = r.Role, .Index = r.Index, .Position = r.Position,
                 .Cars = r.Selected()}).ToList())
 
+        ' Each row's line panel is disposed with its buttons. The axis pattern line is not a
+        ' row, and its list and Multi box are used again.
+        For Each row In _rows
+            row.Buttons(0).Parent.Dispose()
+        Next
         _inputPanel.Controls.Clear()
         _rows.Clear()
         Dim count = BetTypeInfo.CarCount(bt)
@@ -756,6 +761,7 @@ Friend NotInheritable Class BuyTicketForm
             ' Each row's line panel is the parent of its buttons. The axis pattern line is not
             ' a row, so it stays.
             _inputPanel.Controls.Remove(row.Buttons(0).Parent)
+            row.Buttons(0).Parent.Dispose()
             _rows.Remove(row)
         Next
         AddWheelRows()
@@ -1302,8 +1308,11 @@ Friend NotInheritable Class BuyTicketForm
         ' Recalculate leaves its problem list in _problems.Tag. This method also runs from the
         ' timer without recalculating and reads the list from there.
         Dim problems = TryCast(_problems.Tag, List(Of String)), nonNull = If(problems, New List(Of String)())
-        ' Problems are hidden while nothing is entered, so an empty form shows no errors.
-        Dim shown = If(_orders.Count > 0, nonNull, New List(Of String)())
+        ' Problems are hidden while nothing is entered, so an empty form shows no errors. The
+        ' input itself counts, since an invalid unit or unreadable text leaves no orders.
+        Dim entered = _rows.Any(Function(r) r.Selected().Count > 0) OrElse
+                      (SelectedMethod = BetMethod.Normal AndAlso _textBox.Text.Trim() <> "")
+        Dim shown = If(entered, nonNull, New List(Of String)())
         Dim guardProblems = New List(Of String)(shown)
         Dim allOrders = Me.AllOrders()
         ' The batch guard runs only when the input itself has no problems. It covers the

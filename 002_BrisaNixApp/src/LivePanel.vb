@@ -491,6 +491,10 @@ Friend NotInheritable Class LivePanel
             _placeholder.Visible = True
             RaiseEvent LogMessage(Me, "[注意] WebView2 ランタイムが見つからないため、ライブ映像を画面の中に映せません。")
             Return
+        Catch
+            ' The control already added to the body is thrown away before Sync reports the error.
+            web.Dispose()
+            Throw
         End Try
         ' ブラウザの導線（右クリック、開発者ツールなど）は止める
         Dim settings = web.CoreWebView2.Settings

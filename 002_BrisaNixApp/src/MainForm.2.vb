@@ -307,6 +307,10 @@ Partial Friend NotInheritable Class MainForm
         _venueStripKey = key
 
         _venueStrip.SuspendLayout()
+        ' The old boxes are disposed, not just removed, so their handles don't pile up.
+        For Each old In _venueStrip.Controls.Cast(Of Control)().ToList()
+            old.Dispose()
+        Next
         _venueStrip.Controls.Clear()
         For Each v In sorted
             ' Check states come from the settings, so rebuilding the strip does not lose the
@@ -351,11 +355,13 @@ Partial Friend NotInheritable Class MainForm
     ''' すべてチェックされているときは、限定なし（空）として保存する</summary>
     Private Sub OnVenueToggled()
         ' If every box is checked, the saved set is left empty, which means no restriction. If
-        ' only some are checked, exactly those place codes are stored.
+        ' only some are checked, exactly those place codes are stored. With none checked, place
+        ' code 0, which no venue has, is stored, so no venue is monitored.
         Dim all = _venueStrip.Controls.OfType(Of CheckBox)().ToList()
         Dim monitored = all.Where(Function(c) c.Checked).Select(Function(c) CInt(c.Tag)).ToList()
         _settings.Monitor.EnabledVenues.Clear()
         If monitored.Count < all.Count Then _settings.Monitor.EnabledVenues.UnionWith(monitored)
+        If monitored.Count = 0 Then _settings.Monitor.EnabledVenues.Add(0)
         RefreshRaceList()
     End Sub
 

@@ -392,7 +392,6 @@ Partial Friend NotInheritable Class VoteForm
     Public Async Function FillCartAsync(race As RaceKey, items As IReadOnlyList(Of CartItem), mode As VoteMode) As Task(Of BetPrepareResult)
         If _filling Then Return Failed("ほかの買い目を入れている途中です。終わってから、もう一度押してください。")
         If items Is Nothing OrElse items.Count = 0 Then Return Failed("買い目がありません。")
-        SetModeNote(mode)
         If mode <> VoteMode.PrepareOnly Then
             Dim saved = _store.TryLoad()
             If saved Is Nothing OrElse Not saved.HasPincode Then
@@ -402,6 +401,8 @@ Partial Friend NotInheritable Class VoteForm
                 RaiseEvent LogMessage(Me, "[投票サイト] 暗証番号が保存されていないため、投票の確認画面で止めます（「ログイン情報」で暗証番号を保存すると、投票まで自動で行います）。")
             End If
         End If
+        ' Set after the PIN check, so the note tells the mode this fill really runs in.
+        SetModeNote(mode)
         _filling = True
         ' Clearing the pending request stops OnPageChanged from posting another race while
         ' this fill drives the page.

@@ -59,7 +59,7 @@ Friend NotInheritable Class VoteSiteAssistant
         If form Is Nothing OrElse form.IsDisposed Then Return New BetPrepareResult() With {.Status = LedgerStatus.Failed, .Message = "投票サイトの画面を開けませんでした。"}
 
         Dim result = Await form.FillCartAsync(race, items, mode)
-        ' 処理が済んだら VoteForm を閉じる。
+        ' 投票が済んだら VoteForm を閉じる（カートに入れただけなら、確かめられるよう開いたまま）。
         ' 少し待ってから閉じる。
         If mode = VoteMode.Submit AndAlso result IsNot Nothing AndAlso result.Status = LedgerStatus.Confirmed Then
             ' This is not awaited, so the result returns at once and the form closes about 1.5

@@ -563,6 +563,10 @@ Public Class AppWindowTests
             Dim text = Field(Of TextBox)(form, "_textBox")
             Dim place = Field(Of Button)(form, "_placeButton")
             Dim problems = Field(Of Label)(form, "_problems")
+            ' An amount off the 100-yen step leaves no orders; the reason is shown all the same.
+            Field(Of ComboBox)(form, "_unitCombo").Text = "150"
+            text.Text = "1-2-3"
+            Assert.Equal("・1点の金額は100円単位で入れてください", problems.Text)
             Field(Of ComboBox)(form, "_unitCombo").Text = "200"
 
             text.Text = "1-2-9"
