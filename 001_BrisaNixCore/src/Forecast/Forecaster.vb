@@ -71,8 +71,7 @@ Public Module Forecaster
                 ' Every car must sit in some line, because posWeight(c) is read for every car
                 ' below and First at the top-score check must find one.
                 For Each c In result.Cars
-                    Dim cc = c
-                    If Not lines.Any(Function(l) l.Contains(cc)) Then lines.Add(New List(Of Integer) From {cc})
+                    If Not lines.Any(Function(l) l.Contains(c)) Then lines.Add(New List(Of Integer) From {c})
                 Next
             End If
         End If
@@ -122,11 +121,11 @@ Public Module Forecaster
             result.Lead = leadW.Select(Function(w) w / leadSum).ToList()
 
             '競輪場の広さによる頭・番手の補正
-            Dim cat = BankCatalog.Length(input.Race.PlaceCode)
+            Dim bankLength = BankCatalog.Length(input.Race.PlaceCode)
             ' Bank lengths of 335 or less and 500 or more get their own factors. Lengths in
             ' between use 1.0.
-            Dim bankLead = If(cat <= 335, p.BankLeadShort, If(cat >= 500, p.BankLeadLong, 1.0))
-            Dim bankBan = If(cat <= 335, p.BankBanShort, If(cat >= 500, p.BankBanLong, 1.0))
+            Dim bankLead = If(bankLength <= 335, p.BankLeadShort, If(bankLength >= 500, p.BankLeadLong, 1.0))
+            Dim bankBan = If(bankLength <= 335, p.BankBanShort, If(bankLength >= 500, p.BankBanLong, 1.0))
 
             For Each c In result.Cars
                 result.Win(c) = 0

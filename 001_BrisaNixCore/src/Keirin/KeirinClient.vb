@@ -290,7 +290,6 @@ Public NotInheritable Class KeirinClient
     End Function
 
     Private Async Function GetHeaderAsync(day As DateTime, placeCode As Integer, ct As CancellationToken) As Task(Of VenueHeader)
-        Dim header As VenueHeader
         SyncLock _cacheLock
             Dim cached As (DateTime, VenueHeader) = Nothing
             If _headers.TryGetValue((day, placeCode), cached) AndAlso DateTime.UtcNow - cached.Item1 < HeaderCacheTime Then
@@ -300,7 +299,7 @@ Public NotInheritable Class KeirinClient
         ' Headers have no gate, so concurrent callers may each fetch them. The last write to the
         ' cache wins.
         Dim venueKey = Await VenueKeyAsync(day, placeCode, ct).ConfigureAwait(False)
-        header = Await KeyedAsync(Of VenueHeader)(day, placeCode,
+        Dim header = Await KeyedAsync(Of VenueHeader)(day, placeCode,
             Async Function()
                 Dim json = Await GetStringAsync(KeirinUrls.VenueHeaderUrl(venueKey), ct).ConfigureAwait(False)
                 Return Parsed(Of VenueHeader)("header", New RaceKey(day, placeCode, 0), json,
@@ -317,7 +316,6 @@ Public NotInheritable Class KeirinClient
     End Function
 
     Public Async Function GetSoldBetTypesAsync(race As RaceKey, ct As CancellationToken) As Task(Of IReadOnlyList(Of BetType)) Implements IKeirinSource.GetSoldBetTypesAsync
-        Dim types As IReadOnlyList(Of BetType)
         SyncLock _cacheLock
             Dim cached As IReadOnlyList(Of BetType) = Nothing
             If _sold.TryGetValue(race, cached) Then
@@ -325,7 +323,7 @@ Public NotInheritable Class KeirinClient
             End If
         End SyncLock
         Dim raceSiteKey = Await RaceKeyAsync(race, ct).ConfigureAwait(False)
-        types = Await KeyedAsync(Of IReadOnlyList(Of BetType))(race.RaceDate, race.PlaceCode,
+        Dim types = Await KeyedAsync(Of IReadOnlyList(Of BetType))(race.RaceDate, race.PlaceCode,
             Async Function()
                 Dim json = Await GetStringAsync(KeirinUrls.SoldBetTypesUrl(raceSiteKey), ct).ConfigureAwait(False)
                 Return Parsed(Of IReadOnlyList(Of BetType))("sold", race, json,
@@ -422,7 +420,6 @@ Public NotInheritable Class KeirinClient
     End Function
 
     Private Async Function RaceKeyAsync(race As RaceKey, ct As CancellationToken) As Task(Of String)
-        Dim siteKey As String
         SyncLock _cacheLock
             Dim key As String = Nothing
             If _raceKeys.TryGetValue(race, key) Then
@@ -430,7 +427,7 @@ Public NotInheritable Class KeirinClient
             End If
         End SyncLock
         Dim header = Await GetHeaderAsync(race.RaceDate, race.PlaceCode, ct).ConfigureAwait(False)
-        siteKey = Nothing
+        Dim siteKey As String = Nothing
         If header.RaceKeys.TryGetValue(race.RaceNo, siteKey) Then
             Return siteKey
         End If

@@ -158,12 +158,12 @@ Namespace Keirin
                 End If
 
                 Dim races As New List(Of RaceInfo)
-                Dim ids As JsonElement
-                If Not root.TryGetProperty("rInfo", ids) OrElse ids.ValueKind <> JsonValueKind.Array Then
+                Dim raceItems As JsonElement
+                If Not root.TryGetProperty("rInfo", raceItems) OrElse raceItems.ValueKind <> JsonValueKind.Array Then
                     Return races
                 End If
 
-                For Each ri In ids.EnumerateArray()
+                For Each ri In raceItems.EnumerateArray()
                     Dim raceNo = Int(ri, "raceNo")
                     Dim deadline = ToTime(raceDate, Str(ri, "denTime"))
                     ' A race is skipped if it has no positive number or no readable denTime.
@@ -494,7 +494,7 @@ Namespace Keirin
             For i = 0 To digits.Length - 1
                 ' A non-digit character gives a value outside 1 to maxCar, possibly a negative
                 ' one, so the method returns Nothing instead of throwing.
-                Dim c = CInt(AscW(digits.Chars(i))) - AscW("0"c)
+                Dim c = AscW(digits.Chars(i)) - AscW("0"c)
                 If c < 1 OrElse c > maxCar Then Return Nothing
                 cars(i) = c
             Next
