@@ -46,7 +46,7 @@ Public NotInheritable Class KeirinClient
     Sub New(clock As ServerClock,
             Optional maxConcurrency As Integer = 2,
             Optional handler As HttpMessageHandler = Nothing)
-        _Clock = clock
+        Me.Clock = clock
         ' maxConcurrency is clamped to at least 1, so 0 or a negative value gives one request at a
         ' time.
         _inflight = New SemaphoreSlim(Math.Max(1, maxConcurrency), Math.Max(1, maxConcurrency))

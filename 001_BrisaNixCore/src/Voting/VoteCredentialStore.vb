@@ -8,25 +8,19 @@ Namespace Voting
 
     ''' <summary>インターネット投票の認証情報を保管する。DPAPI（CurrentUser）で暗号化した single JSON。設定フォルダ直下の別ファイル（settings.json 等は触らない）。平文は残らない。</summary>
     Public NotInheritable Class VoteCredentialStore
-        ''' <summary>
-        ''' Set once in the constructor and never changed, so every method works on the same file.
-        ''' </summary>
-        Private ReadOnly _FilePath As String
-
         ' DPAPIのエントロピー。別アプリの暗号文とは取り違えないための目印（秘匿値ではない）。
         Private Shared ReadOnly Entropy As Byte() = Encoding.UTF8.GetBytes("BrisaNix.Vote.v1")
 
         Public Sub New(Optional filePath As String = Nothing)
             ' Without a path, the file is "vote.cred" in the settings folder. Passing a path
             ' stores it somewhere else.
-            _FilePath = If(filePath, Path.Combine(AppPaths.SettingsDirectory, "vote.cred"))
+            Me.FilePath = If(filePath, Path.Combine(AppPaths.SettingsDirectory, "vote.cred"))
         End Sub
 
+        ''' <summary>
+        ''' Set once in the constructor and never changed, so every method works on the same file.
+        ''' </summary>
         Public ReadOnly Property FilePath As String
-            Get
-                Return _FilePath
-            End Get
-        End Property
 
         Public Function Exists() As Boolean
             Return File.Exists(FilePath)

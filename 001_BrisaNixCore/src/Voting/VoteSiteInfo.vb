@@ -8,12 +8,12 @@ Namespace Voting
         Public Const VoteDisplayId As String = "PJ0315"
 
         Public Sub New(baseUrl As String, loginPath As String, votePath As String, topPath As String)
-            _BaseUri = New Uri(baseUrl)
+            Me.BaseUri = New Uri(baseUrl)
             ' "pc/login/" and "/pc/login" both become "/pc/login". This is the form IsPath and the
             ' page scripts compare against.
-            _LoginPath = "/" & loginPath.Trim("/"c)
-            _VotePath = "/" & votePath.Trim("/"c)
-            _TopPath = "/" & topPath.Trim("/"c)
+            Me.LoginPath = "/" & loginPath.Trim("/"c)
+            Me.VotePath = "/" & votePath.Trim("/"c)
+            Me.TopPath = "/" & topPath.Trim("/"c)
         End Sub
 
         Public ReadOnly Property BaseUri As Uri
