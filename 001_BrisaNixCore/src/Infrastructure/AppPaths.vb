@@ -8,7 +8,7 @@ Public Module AppPaths
     ''' This is kept apart from the constant so UseFolderName can change it. The change affects only
     ''' later reads.
     ''' </summary>
-    Private _folderName As String = "BrisaNix"
+    Private _folderName As String = AppFolderName
 
     ''' <summary>保管フォルダ名を差し替える</summary>
     Public Sub UseFolderName(name As String)

@@ -1,12 +1,10 @@
 Namespace Voting
 
-#Disable Warning IDE1006 ' 命名規則スタイル
     ''' <summary>
     ''' Filled from a submit check. Rows and Receipts start empty, never Nothing. A Nothing nullable
     ''' means the value was not readable.
     ''' </summary>
     Public NotInheritable Class SubmitScriptResult
-#Enable Warning IDE1006
 
         ''' <summary>
         ''' The script outcome. The remaining properties describe what was on the page at that time.

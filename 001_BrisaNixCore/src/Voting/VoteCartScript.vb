@@ -258,7 +258,7 @@ Namespace Voting
         Public Function OtherRaceItemCount(result As CartScriptResult, race As RaceKey) As Integer
             ' A group counts as another race if any one of date, place or race number differs.
             Return (From g In result.Groups
-                Where g.RaceDate <> race.Hd OrElse g.PlaceCode <> race.PlaceCode OrElse Not g.RaceNo = race.RaceNo
+                Where g.RaceDate <> race.Hd OrElse g.PlaceCode <> race.PlaceCode OrElse g.RaceNo <> race.RaceNo
                 Select g.Items.Count).Sum()
         End Function
 

@@ -82,7 +82,7 @@ Namespace Voting
             If Not IsSameSite(uri) Then Return False
             ' Only same-site URLs are checked. The name test is a substring match on the raw
             ' query.
-            Return uri.Query.IndexOf("txtnetVotingPass=", StringComparison.OrdinalIgnoreCase) >= 0
+            Return uri.Query.IndexOf(VoteLoginScript.PasswordFieldName & "=", StringComparison.OrdinalIgnoreCase) >= 0
         End Function
 
     End Class

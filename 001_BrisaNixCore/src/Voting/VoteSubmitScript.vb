@@ -74,7 +74,6 @@ Namespace Voting
                    "var ok=document.getElementById('kim_confirm_ok_btn');" &
                    "if(!ok)return done('nobutton');window.__oeOkClicked=true;ok.click();return done('submitted');}" &
                    "return done('confirm');" &
-                   "" &
                    $"}})({Js(site.Origin)},{Js(site.VotePath)},{Js(action.ToString.ToLowerInvariant)}," &
                    $"{expectedYen.ToString(CultureInfo.InvariantCulture)})"
         End Function
