@@ -17,7 +17,7 @@ Public Structure RaceKey
     Public ReadOnly Property RaceNo As Integer
 
     ''' <summary>yyyyMMdd 形式の開催日（パラメータ用）。</summary>
-    Public ReadOnly Property Hd As String
+    Public ReadOnly Property DateText As String
         Get
             Return RaceDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
         End Get
@@ -45,7 +45,7 @@ Public Structure RaceKey
 
     Public Overrides Function ToString() As String
         ' For place code 5 and race 3, the suffix is "-05-03".
-        Return $"{Hd}-{PlaceText}-{RaceNo:00}"
+        Return $"{DateText}-{PlaceText}-{RaceNo:00}"
     End Function
 
     Public Overloads Function Equals(other As RaceKey) As Boolean Implements IEquatable(Of RaceKey).Equals

@@ -110,7 +110,7 @@ Namespace Voting
                 .origin = site.Origin,
                 .votePath = site.VotePath.ToLowerInvariant(),
                 .mode = mode.ToString().ToLowerInvariant(),
-                .date = race.Hd,
+                .date = race.DateText,
                 .place = race.PlaceCode,
                 .raceNo = race.RaceNo,
                 .upDate = If(updatedAt, ""),
@@ -249,7 +249,7 @@ Namespace Voting
 
         Private Function Flatten(result As CartScriptResult, race As RaceKey) As List(Of String)
             Dim list = (From g In result.Groups
-                    Where g.RaceDate = race.Hd AndAlso g.PlaceCode = race.PlaceCode AndAlso g.RaceNo = race.RaceNo
+                    Where g.RaceDate = race.DateText AndAlso g.PlaceCode = race.PlaceCode AndAlso g.RaceNo = race.RaceNo
                     From i In g.Items Select $"{g.SiteBetType}:{i.Item1}:{i.Item2}").ToList()
             list.Sort(StringComparer.Ordinal)
             Return list
@@ -258,7 +258,7 @@ Namespace Voting
         Public Function OtherRaceItemCount(result As CartScriptResult, race As RaceKey) As Integer
             ' A group counts as another race if any one of date, place or race number differs.
             Return (From g In result.Groups
-                Where g.RaceDate <> race.Hd OrElse g.PlaceCode <> race.PlaceCode OrElse g.RaceNo <> race.RaceNo
+                Where g.RaceDate <> race.DateText OrElse g.PlaceCode <> race.PlaceCode OrElse g.RaceNo <> race.RaceNo
                 Select g.Items.Count).Sum()
         End Function
 
