@@ -576,9 +576,9 @@ Friend NotInheritable Class BuyTicketForm
         ' Selections are carried over only when the rows keep the same kind of number. Car
         ' numbers are meaningless as bracket numbers, so switching between car and bracket
         ' types starts empty.
-        Dim carsChanged = _lastWasBracket <> BetTypeInfo.IsBracket(bt)
+        Dim numberKindChanged = _lastWasBracket <> BetTypeInfo.IsBracket(bt)
         _lastWasBracket = BetTypeInfo.IsBracket(bt)
-        Dim kept = If(carsChanged,
+        Dim kept = If(numberKindChanged,
             New List(Of KeptRow)(),
             _rows.Select(Function(r) New KeptRow With {
                 .Role = r.Role, .Index = r.Index, .Position = r.Position,
@@ -1307,12 +1307,12 @@ Friend NotInheritable Class BuyTicketForm
     Private Sub UpdateGuardState()
         ' Recalculate leaves its problem list in _problems.Tag. This method also runs from the
         ' timer without recalculating and reads the list from there.
-        Dim problems = TryCast(_problems.Tag, List(Of String)), nonNull = If(problems, New List(Of String)())
+        Dim problems = If(TryCast(_problems.Tag, List(Of String)), New List(Of String)())
         ' Problems are hidden while nothing is entered, so an empty form shows no errors. The
         ' input itself counts, since an invalid unit or unreadable text leaves no orders.
         Dim entered = _rows.Any(Function(r) r.Selected().Count > 0) OrElse
                       (SelectedMethod = BetMethod.Normal AndAlso _textBox.Text.Trim() <> "")
-        Dim shown = If(entered, nonNull, New List(Of String)())
+        Dim shown = If(entered, problems, New List(Of String)())
         Dim guardProblems = New List(Of String)(shown)
         Dim allOrders = Me.AllOrders()
         ' The batch guard runs only when the input itself has no problems. It covers the
@@ -1331,7 +1331,7 @@ Friend NotInheritable Class BuyTicketForm
         ' order pending or entered.
         _placeButton.Enabled = Not _placing AndAlso guardProblems.Count = 0 AndAlso allOrders.Count > 0
         ' Adding to the list depends only on the input's own problems, not on the batch guard.
-        _addToListButton.Enabled = Not _placing AndAlso _orders.Count > 0 AndAlso nonNull.Count = 0
+        _addToListButton.Enabled = Not _placing AndAlso _orders.Count > 0 AndAlso problems.Count = 0
 
         ' Ledger entries are matched to this race by the text form of the key. Only entries
         ' that may have been voted, or that were input only, are counted.

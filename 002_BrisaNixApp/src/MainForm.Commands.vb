@@ -235,7 +235,7 @@ Partial Friend NotInheritable Class MainForm
         Await _resultsCollector.StopAsync()
         _selectedRace = Nothing
         _betsCheckedAt = DateTime.MinValue
-        _liveSwappedAt = Nothing
+        _liveSwappedRace = Nothing
         _liveRestorePending = True
         _monitor.FocusRace = Nothing
         _raceList.SetRaces(Array.Empty(Of RaceInfo)())

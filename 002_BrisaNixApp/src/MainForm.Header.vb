@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class MainForm
         .Dock = DockStyle.Top, .Height = 70, .BackColor = Theme.PanelColor, .Padding = New Padding(16, 0, 12, 0)}
         Dim title = New Label() With {
         .Text = "ZALRIVAN KEIRIN", .Font = Theme.TitleFont, .ForeColor = Theme.AccentColor, .AutoSize = True, .Location = New Point(16, 8)}
-        Dim [sub] = New Label() With {
+        Dim subtitle = New Label() With {
         .Text = "競輪 リアルタイムオッズ", .Font = Theme.SmallFont, .ForeColor = Theme.DimColor, .AutoSize = True, .Location = New Point(19, 38)}
         _datePicker.Format = DateTimePickerFormat.Custom
         _datePicker.CustomFormat = "yyyy/MM/dd (ddd)"
@@ -92,7 +92,7 @@ Partial Friend NotInheritable Class MainForm
         MakeToolButton(ToolButtonKind.Quiet, "設定", AddressOf ShowSettings),
         MakeToolButton(ToolButtonKind.Quiet, "ライセンス", AddressOf ShowLicense),
         MakeToolButton(ToolButtonKind.Quiet, "ヘルプ", AddressOf ShowHelp)}, ToolHeadingHeight))
-        header.Controls.AddRange({title, [sub], _datePicker, todayBtn, _nextLabel, _countdownLabel, toolbar})
+        header.Controls.AddRange({title, subtitle, _datePicker, todayBtn, _nextLabel, _countdownLabel, toolbar})
         Return header
     End Function
 

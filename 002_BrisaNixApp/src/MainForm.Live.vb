@@ -128,9 +128,9 @@ Partial Friend NotInheritable Class MainForm
     Private Sub UpdateLive(now As DateTime)
         ' 映すレースが変わったとき、または2秒おきに、手持ちの買い目の表示を更新する。
         Dim raceChanged = If(_autoLive.Checked, UpdateLiveAuto(now), UpdateLiveManual(now))
-        ' _liveCheckedAt starts at Date.MinValue, so the first call is always due.
-        Dim betsDue = now - _liveCheckedAt >= TimeSpan.FromSeconds(2)
-        If betsDue Then _liveCheckedAt = now
+        ' _liveBetsCheckedAt starts at Date.MinValue, so the first call is always due.
+        Dim betsDue = now - _liveBetsCheckedAt >= TimeSpan.FromSeconds(2)
+        If betsDue Then _liveBetsCheckedAt = now
         If betsDue OrElse raceChanged Then
             UpdateLiveBets(_liveTop)
             UpdateLiveBets(_liveBottom)
@@ -145,14 +145,14 @@ Partial Friend NotInheritable Class MainForm
                 ToList()
             Dim plan = LiveFollow.Plan(races, now)
             ' 時間割が動いたら[トップ変え]による並び替えを解除する（次へ進んだら元に戻す）。
-            If _liveSwappedAt.HasValue AndAlso
+            If _liveSwappedRace.HasValue AndAlso
                (plan.Item1 Is Nothing OrElse plan.Item2 Is Nothing OrElse
-                plan.Item1.Key <> _liveSwappedAt.Value) Then
-                _liveSwappedAt = Nothing
+                plan.Item1.Key <> _liveSwappedRace.Value) Then
+                _liveSwappedRace = Nothing
             End If
             ' While swapped, the plan's second race goes on top and the first goes below.
-            Dim topRace = If(_liveSwappedAt IsNot Nothing, plan.Item2, plan.Item1)
-            Dim bottomRace = If(_liveSwappedAt IsNot Nothing, plan.Item1, plan.Item2)
+            Dim topRace = If(_liveSwappedRace IsNot Nothing, plan.Item2, plan.Item1)
+            Dim bottomRace = If(_liveSwappedRace IsNot Nothing, plan.Item1, plan.Item2)
             ' 配信映像は会場ごとに一つを共有するため、両パネルに同じ会場を入れない。
             KeepLiveStreams(If(topRace Is Nothing, 0, topRace.Key.PlaceCode),
                             If(bottomRace Is Nothing, 0, bottomRace.Key.PlaceCode))
@@ -238,11 +238,11 @@ Partial Friend NotInheritable Class MainForm
     ' 配信映像は会場ごとに一つを共有するため、上に入る会場がいま下に映っている
     ' （または下に入る会場がいま上に映っている）なら、上下のパネルを入れ替えて映像を保つ。
     Private Sub KeepLiveStreams(topVenue As Integer, bottomVenue As Integer)
-        Dim vt = _liveTop.Venue, vb = _liveBottom.Venue
+        Dim shownTop = _liveTop.Venue, shownBottom = _liveBottom.Venue
         ' Swap only when the wanted venue is already on the other panel and not already on this
         ' one; 0 means no venue and never triggers a swap.
-        If (topVenue > 0 AndAlso topVenue = vb AndAlso topVenue <> vt) OrElse
-           (bottomVenue > 0 AndAlso bottomVenue = vt AndAlso bottomVenue <> vb) Then
+        If (topVenue > 0 AndAlso topVenue = shownBottom AndAlso topVenue <> shownTop) OrElse
+           (bottomVenue > 0 AndAlso bottomVenue = shownTop AndAlso bottomVenue <> shownBottom) Then
             SwapLivePanels()
         End If
     End Sub
@@ -256,7 +256,7 @@ Partial Friend NotInheritable Class MainForm
                 Where(Function(r) _settings.Monitor.IsVenueEnabled(r.Key.PlaceCode))
             Dim plan = LiveFollow.Plan(races, now)
             ' 入れ替えていなければ、次のレースを上に映す。入れ替え中なら元に戻す。
-            _liveSwappedAt = If(_liveSwappedAt Is Nothing AndAlso plan.Item1 IsNot Nothing,
+            _liveSwappedRace = If(_liveSwappedRace Is Nothing AndAlso plan.Item1 IsNot Nothing,
                 plan.Item1.Key, CType(Nothing, RaceKey?))
         Else
             SwapLivePanels()
@@ -304,11 +304,11 @@ Partial Friend NotInheritable Class MainForm
         Dim host = _liveTop.Parent
         ' Both indexes are read before either SetChildIndex call, because moving one child shifts
         ' the others' indexes.
-        Dim toIndex = host.Controls.GetChildIndex(_liveTop)
+        Dim topIndex = host.Controls.GetChildIndex(_liveTop)
         Dim bottomIndex = host.Controls.GetChildIndex(_liveBottom)
         host.SuspendLayout()
         host.Controls.SetChildIndex(_liveTop, bottomIndex)
-        host.Controls.SetChildIndex(_liveBottom, toIndex)
+        host.Controls.SetChildIndex(_liveBottom, topIndex)
         Dim t = _liveTop
         _liveTop = _liveBottom
         _liveBottom = t
@@ -378,7 +378,7 @@ Partial Friend NotInheritable Class MainForm
         _liveTop.ManualMode = manual
         _liveBottom.ManualMode = manual
         ' The swap only has meaning in auto mode, so any mode change clears it.
-        _liveSwappedAt = Nothing ' [トップ変え]の解除
+        _liveSwappedRace = Nothing ' [トップ変え]の解除
         LayoutLive()
         UpdateLive(_clock.Now)
     End Sub

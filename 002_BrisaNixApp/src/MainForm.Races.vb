@@ -367,7 +367,7 @@ Partial Friend NotInheritable Class MainForm
 
     ''' <summary>レース一覧に表示するレースを返す</summary>
     Private Function VisibleRaces(now As DateTime) As List(Of RaceInfo)
-        Return _monitor.GetRaces().Where(Function(r) RaceDisplay.ShowsInOddsList(r, now)).ToList()
+        Return _monitor.GetRaces().Where(Function(r) RaceDisplay.ShowsInRaceList(r, now)).ToList()
     End Function
 
     Private Sub RefreshRaceList()

@@ -91,8 +91,8 @@ Partial Friend NotInheritable Class MainForm
     Private _updateChecking As Boolean
     Private _licenseRechecking As Boolean
     Private _betsCheckedAt As DateTime = DateTime.MinValue      '今日の購入取得時刻
-    Private _liveCheckedAt As DateTime = DateTime.MinValue      'ライブ中レース検出時刻
-    Private _liveSwappedAt As RaceKey?                          '最後に場を入れ替えたレース
+    Private _liveBetsCheckedAt As DateTime = DateTime.MinValue  'ライブの買い目欄の更新時刻
+    Private _liveSwappedRace As RaceKey?                        '最後に場を入れ替えたレース
     Private _liveRestorePending As Boolean = True               '起動後最初の自動入れ替えを済ませたか
     ''' <summary>
     ''' This stays Nothing before the first decision, which differs from both True and False.

@@ -67,7 +67,7 @@ Friend NotInheritable Class OddsGraphForm
     ''' <summary>
     ''' Alpha is always 255, so theme colours draw opaque.
     ''' </summary>
-    Private Shared Function C(col As Color) As ScottPlot.Color
+    Private Shared Function ToPlotColor(col As Color) As ScottPlot.Color
         Return New ScottPlot.Color(col.R, col.G, col.B, CByte(255))
     End Function
 
@@ -75,13 +75,13 @@ Friend NotInheritable Class OddsGraphForm
     Private Sub StylePlot()
         Dim p As ScottPlot.Plot = _plot.Plot
         p.Axes.DateTimeTicksBottom()
-        p.FigureBackground.Color = C(Theme.BgColor)
-        p.DataBackground.Color = C(Theme.PanelColor)
-        p.Axes.Color(C(Theme.DimColor))
-        p.Grid.MajorLineColor = C(Theme.BorderColor)
-        p.Legend.BackgroundColor = C(Theme.RaisedColor)
-        p.Legend.FontColor = C(Theme.TextColor)
-        p.Legend.OutlineColor = C(Theme.BorderColor)
+        p.FigureBackground.Color = ToPlotColor(Theme.BgColor)
+        p.DataBackground.Color = ToPlotColor(Theme.PanelColor)
+        p.Axes.Color(ToPlotColor(Theme.DimColor))
+        p.Grid.MajorLineColor = ToPlotColor(Theme.BorderColor)
+        p.Legend.BackgroundColor = ToPlotColor(Theme.RaisedColor)
+        p.Legend.FontColor = ToPlotColor(Theme.TextColor)
+        p.Legend.OutlineColor = ToPlotColor(Theme.BorderColor)
         p.ShowLegend(ScottPlot.Edge.Right)
         p.Font.Set(Theme.UiFont.Name)
     End Sub
@@ -110,14 +110,14 @@ Friend NotInheritable Class OddsGraphForm
         Dim targets = _combos
         If targets Is Nothing Then
             ' Default line count: 10 for three-car bets, 8 for two-car bets, otherwise 6.
-            Dim tc = If(BetTypeInfo.CarCount(_betType) = 3, 10, If(BetTypeInfo.CarCount(_betType) = 2, 8, 6))
+            Dim lineCount = If(BetTypeInfo.CarCount(_betType) = 3, 10, If(BetTypeInfo.CarCount(_betType) = 2, 8, 6))
             ' Combos with popularity 0 are left out of the default set.
-            targets = last.Ranked().Where(Function(r) r.Popularity > 0).Take(tc).Select(Function(r) r.Combination).ToList()
+            targets = last.Ranked().Where(Function(r) r.Popularity > 0).Take(lineCount).Select(Function(r) r.Combination).ToList()
         End If
 
         ' 縦軸は倍率の対数で等間隔になるよう変換する。目盛の範囲を決めるため最小値と最大値を集める。
-        Dim tmin = Double.MaxValue
-        Dim tmax = 0.0
+        Dim minOdds = Double.MaxValue
+        Dim maxOdds = 0.0
 
         For li = 0 To targets.Count - 1
             Dim combo = targets(li)
@@ -132,8 +132,8 @@ Friend NotInheritable Class OddsGraphForm
                     ' A log scale keeps equal ratios equally spaced. For example, 1.5 maps to
                     ' 0.176 and 15 maps to 1.176.
                     ys.Add(Math.Log10(v.Value))
-                    tmin = Math.Min(tmin, v.Value)
-                    tmax = Math.Max(tmax, v.Value)
+                    minOdds = Math.Min(minOdds, v.Value)
+                    maxOdds = Math.Max(maxOdds, v.Value)
                 End If
             Next
             ' The colour index still advances for a skipped combo, so each combo's colour stays
@@ -141,30 +141,30 @@ Friend NotInheritable Class OddsGraphForm
             If xs.Count = 0 Then Continue For
             Dim cur As OddsValue
             last.Values.TryGetValue(combo, cur)
-            Dim sc = p.Add.Scatter(xs.ToArray(), ys.ToArray())
-            sc.LegendText = $"{combo}  {cur}"
+            Dim scatter = p.Add.Scatter(xs.ToArray(), ys.ToArray())
+            scatter.LegendText = $"{combo}  {cur}"
             ' After 12 lines the colours repeat.
-            sc.Color = ScottPlot.Color.FromHex(Palette(li Mod Palette.Length))
-            sc.LineWidth = 2
-            sc.MarkerSize = 4
+            scatter.Color = ScottPlot.Color.FromHex(Palette(li Mod Palette.Length))
+            scatter.LineWidth = 2
+            scatter.MarkerSize = 4
         Next
 
         ' 車券の締切時刻をはっきり示す。同じレース内では組番に関係なく同じタイミングで締め切るので、線は 1 本だけ引く。
-        Dim race2 = _monitor.GetRace(race)
-        If race2 IsNot Nothing Then
+        Dim raceInfo = _monitor.GetRace(race)
+        If raceInfo IsNot Nothing Then
             ' OADate matches the DateTime ticks on the bottom axis.
-            Dim vl = p.Add.VerticalLine(race2.Deadline.ToOADate())
-            vl.Color = C(Theme.RedColor)
-            vl.LinePattern = ScottPlot.LinePattern.Dashed
-            vl.Text = "締切"
+            Dim deadlineLine = p.Add.VerticalLine(raceInfo.Deadline.ToOADate())
+            deadlineLine.Color = ToPlotColor(Theme.RedColor)
+            deadlineLine.LinePattern = ScottPlot.LinePattern.Dashed
+            deadlineLine.Text = "締切"
         End If
 
         ' 軸の目盛は候補の中から値域の近くに収まるものを漏れなく置く。位置は倍率の対数、表示は倍率のままにする。
-        If tmax > 0 Then
+        If maxOdds > 0 Then
             Dim gen As New ScottPlot.TickGenerators.NumericManual()
             ' The window is widened by 1.6 on each side. For example, odds from 2.4 to 18 give the
             ' candidates between 1.5 and 28.8: 1.5, 2, 3, 4, 5, 7, 10, 15, 20.
-            For Each nice In NiceOdds.Where(Function(x) x >= tmin / 1.6 AndAlso x <= tmax * 1.6)
+            For Each nice In NiceOdds.Where(Function(x) x >= minOdds / 1.6 AndAlso x <= maxOdds * 1.6)
                 gen.AddMajor(Math.Log10(nice), nice.ToString("0.#"))
             Next
             p.Axes.Left.TickGenerator = gen

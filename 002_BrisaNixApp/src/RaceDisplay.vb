@@ -12,7 +12,7 @@ Friend Module RaceDisplay
     ''' レース一覧に出すか。監視しない場のレースは出さない。「終了したレースを隠す」なら、
     ''' 締切を過ぎた・締め切られた・中止のレースも出さない。
     ''' </summary>
-    Friend Function ShowsInOddsList(race As RaceInfo, now As Date) As Boolean
+    Friend Function ShowsInRaceList(race As RaceInfo, now As Date) As Boolean
         If CurrentSettings Is Nothing Then Return True
         If Not CurrentSettings.Monitor.IsVenueEnabled(race.Key.PlaceCode) Then Return False
         If Not CurrentSettings.Ui.HideFinishedRaces Then Return True

@@ -10,7 +10,7 @@ Friend NotInheritable Class StatusPill : Inherits Control
     Private Shared ReadOnly ValueFont As New Font("Consolas", 10.5F)
     Private Shared ReadOnly PillColor As Color = ColorTranslator.FromHtml("#1B1F22")
     Private Shared ReadOnly RunningColor As Color = ColorTranslator.FromHtml("#F28A2E")
-    Private Shared ReadOnly RunningText As Color = ColorTranslator.FromHtml("#1A0E04")
+    Private Shared ReadOnly RunningTextColor As Color = ColorTranslator.FromHtml("#1A0E04")
     Private Shared ReadOnly StoppedColor As Color = ColorTranslator.FromHtml("#262C30")
     Private Shared ReadOnly CaptionColor As Color = ColorTranslator.FromHtml("#8B9297")
 
@@ -76,30 +76,29 @@ Friend NotInheritable Class StatusPill : Inherits Control
             g.FillPath(brush, path)
         End Using
 
-        Dim rTop As TextFormatFlags = TextFormatFlags.NoPadding Or TextFormatFlags.NoPrefix Or
+        Dim textFlags As TextFormatFlags = TextFormatFlags.NoPadding Or TextFormatFlags.NoPrefix Or
                                       TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter
 
         Dim badge As String = If(_running, "●  監視中", "停止")
-        Dim badgeW As Integer = TextRenderer.MeasureText(badge, Theme.UiFontBold, New Size(Integer.MaxValue, Integer.MaxValue), rTop).Width + 22
-        Dim badgeRect As New RectangleF(4.0F, 4.0F, CSng(badgeW), CSng(Height - 8.0F))
+        Dim badgeW As Integer = TextRenderer.MeasureText(badge, Theme.UiFontBold, New Size(Integer.MaxValue, Integer.MaxValue), textFlags).Width + 22
+        Dim badgeRect As New RectangleF(4.0F, 4.0F, badgeW, Height - 8.0F)
         Using path = RoundShape.RoundedPath(badgeRect, 4.0F),
               brush As New SolidBrush(If(_running, RunningColor, StoppedColor))
             g.FillPath(brush, path)
         End Using
         TextRenderer.DrawText(g, badge, Theme.UiFontBold, Rectangle.Round(badgeRect),
-                              If(_running, RunningText, Theme.DimColor), rTop Or TextFormatFlags.HorizontalCenter)
+                              If(_running, RunningTextColor, Theme.DimColor), textFlags Or TextFormatFlags.HorizontalCenter)
         ' Recomputed on each paint, because the badge width differs between running and stopped.
         ' The extra 4 px keep the badge itself from being clickable.
         _badgeRight = CInt(badgeRect.Right) + 4
 
         Dim x As Integer = CInt(badgeRect.Right) + 10
-        Dim cap As String = _caption
-        Dim capRaw As Integer = TextRenderer.MeasureText(cap, Theme.SmallFont, New Size(Integer.MaxValue, Integer.MaxValue), rTop).Width
+        Dim captionWidth As Integer = TextRenderer.MeasureText(_caption, Theme.SmallFont, New Size(Integer.MaxValue, Integer.MaxValue), textFlags).Width
         ' Two spare pixels stop the measured caption from being clipped.
-        TextRenderer.DrawText(g, cap, Theme.SmallFont, New Rectangle(x, 0, capRaw + 2, Height), CaptionColor, rTop)
-        x += capRaw + 6
+        TextRenderer.DrawText(g, _caption, Theme.SmallFont, New Rectangle(x, 0, captionWidth + 2, Height), CaptionColor, textFlags)
+        x += captionWidth + 6
 
         ' Keeps the width at least 10 px when the control is too narrow for the balance.
-        TextRenderer.DrawText(g, _balance, ValueFont, New Rectangle(x, 0, Math.Max(10, Width - x - 4), Height), _balanceColor, rTop)
+        TextRenderer.DrawText(g, _balance, ValueFont, New Rectangle(x, 0, Math.Max(10, Width - x - 4), Height), _balanceColor, textFlags)
     End Sub
 End Class

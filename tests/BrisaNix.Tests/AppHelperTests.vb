@@ -25,21 +25,21 @@ Public Class AppHelperTests
         RaceDisplay.CurrentSettings = settings
         Try
             ' Defaults: every venue, finished races kept.
-            Assert.True(RaceDisplay.ShowsInOddsList(past, now))
-            Assert.True(RaceDisplay.ShowsInOddsList(otherVenue, now))
+            Assert.True(RaceDisplay.ShowsInRaceList(past, now))
+            Assert.True(RaceDisplay.ShowsInRaceList(otherVenue, now))
 
             ' The venue strip stores only the checked venues.
             settings.Monitor.EnabledVenues.UnionWith({22})
-            Assert.False(RaceDisplay.ShowsInOddsList(otherVenue, now))
-            Assert.True(RaceDisplay.ShowsInOddsList(past, now))
+            Assert.False(RaceDisplay.ShowsInRaceList(otherVenue, now))
+            Assert.True(RaceDisplay.ShowsInRaceList(past, now))
 
             ' 「終了したレースを隠す」: past or at the deadline, closed or cancelled races go.
             settings.Ui.HideFinishedRaces = True
-            Assert.False(RaceDisplay.ShowsInOddsList(past, now))
-            Assert.False(RaceDisplay.ShowsInOddsList(Race(22, 2, now), now))
-            Assert.True(RaceDisplay.ShowsInOddsList(Race(22, 3, now.AddSeconds(1)), now))
-            Assert.False(RaceDisplay.ShowsInOddsList(Race(22, 4, now.AddMinutes(9), RaceSaleStatus.Closed), now))
-            Assert.False(RaceDisplay.ShowsInOddsList(Race(22, 5, now.AddMinutes(9), RaceSaleStatus.Cancelled), now))
+            Assert.False(RaceDisplay.ShowsInRaceList(past, now))
+            Assert.False(RaceDisplay.ShowsInRaceList(Race(22, 2, now), now))
+            Assert.True(RaceDisplay.ShowsInRaceList(Race(22, 3, now.AddSeconds(1)), now))
+            Assert.False(RaceDisplay.ShowsInRaceList(Race(22, 4, now.AddMinutes(9), RaceSaleStatus.Closed), now))
+            Assert.False(RaceDisplay.ShowsInRaceList(Race(22, 5, now.AddMinutes(9), RaceSaleStatus.Cancelled), now))
         Finally
             RaceDisplay.CurrentSettings = Nothing
         End Try
