@@ -51,9 +51,9 @@ Friend NotInheritable Class LiveWindow
     End Sub
 
     Private Sub FitVideo()
-        ' Reserves 30 px plus padding. With client height 100 and padding 10 this gives 60, so
+        ' Reserves the 30 px header plus padding. With client height 100 and padding 10 this gives 60, so
         ' the height is raised to 120.
-        _panel.VideoHeight = Math.Max(120, ClientSize.Height - 30 - _panel.Padding.Vertical)
+        _panel.VideoHeight = Math.Max(120, ClientSize.Height - LivePanel.HeaderHeight - _panel.Padding.Vertical)
     End Sub
 
 End Class

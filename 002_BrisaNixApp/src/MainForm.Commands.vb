@@ -158,12 +158,12 @@ Partial Friend NotInheritable Class MainForm
         If fail IsNot Nothing Then
             AppendLog(_clock.Now, $"新しいバージョンを確認できませんでした（{fail}）。")
             If userInitiated Then
-                MessageBox.Show(Me, $"新しいバージョンを確認できませんでした。{Environment.NewLine}{fail}", "ZalriVan Keirin",
+                MessageBox.Show(Me, $"新しいバージョンを確認できませんでした。{Environment.NewLine}{fail}", ProductInfo.ProductName,
                                 MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
         ElseIf Not _updateResult.IsNewer Then
             If userInitiated Then MessageBox.Show(Me, $"お使いのバージョン（{AppVersion.ToDisplay(AppUpdate.CurrentVersion)}）が最新です。",
-                                                  "ZalriVan Keirin", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                                  ProductInfo.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
             AppendLog(_clock.Now, $"新しいバージョン {AppVersion.ToDisplay(_updateResult.LatestVersion)} が公開されています" & $"（今のバージョン: {AppVersion.ToDisplay(_updateResult.CurrentVersion)}）。")
             OfferUpdate()

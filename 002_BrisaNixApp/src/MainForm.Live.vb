@@ -342,7 +342,7 @@ Partial Friend NotInheritable Class MainForm
         ' visible panels; the two bets areas are counted even when a panel is collapsed.
         Dim overhead = host.Padding.Vertical + _liveBar.Height +
                        22 + 64 +
-                       2 * (30 + _liveTop.Padding.Vertical) +
+                       2 * (LivePanel.HeaderHeight + _liveTop.Padding.Vertical) +
                        _liveTop.BetsHeight + _liveBottom.BetsHeight
         ' Integer division throughout. With an inner width of 640 and 500 px left for two visible
         ' panels, Min(360, 250) gives 250. The floor of 120 can push the panels past the host

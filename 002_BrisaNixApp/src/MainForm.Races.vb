@@ -111,7 +111,7 @@ Partial Friend NotInheritable Class MainForm
         For Each c As Control In New Control() {_raceList, _grid, _logBox, _betsBox}
             Theme.UseDarkScrollbars(c)
         Next
-        AppendLog(_clock.Now, $"ZalriVan Keirin を起動しました。ログの保存先: {_settings.LogDirectory}")
+        AppendLog(_clock.Now, $"{ProductInfo.ProductName} を起動しました。ログの保存先: {_settings.LogDirectory}")
         ' Both services start before the timer, so the first tick already sees them running.
         _monitor.Start(_datePicker.Value.Date)
         _resultsCollector.Start(_datePicker.Value.Date)
@@ -275,7 +275,7 @@ Partial Friend NotInheritable Class MainForm
         ' Installing closes the form, so it is refused while a bet record is being written.
         If _purchase.IsBusy Then
             MessageBox.Show(Me, "買い目の記録中です。終わってから、画面下のバージョン表示をクリックして更新してください。",
-                "ZalriVan Keirin", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                ProductInfo.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
         If AppUpdate.OfferAndInstall(Me, _updateResult) Then

@@ -122,7 +122,7 @@ Partial Friend NotInheritable Class MainForm
         _selectedBetType = _settings.Ui.SelectedBetType
         _monitor.FocusBetType = _selectedBetType
 
-        Text = "ZalriVan Keirin"
+        Text = ProductInfo.ProductName
         Theme.StyleForm(Me)
         MinimumSize = New Size(1280, 760)
         Size = New Size(1680, 980)
@@ -201,7 +201,7 @@ Partial Friend NotInheritable Class MainForm
             .Size = New Size(60, ToolHeadingHeight),
             .Font = ToolHeadingFont,
             .ForeColor = ColorTranslator.FromHtml("#6F767B"),
-            .Margin = New Padding(2, 0, 0, 3)})
+            .Margin = New Padding(2, 0, 0, ToolHeadingGap)})
         Dim row As New FlowLayoutPanel() With {
             .FlowDirection = FlowDirection.LeftToRight,
             .WrapContents = False,
@@ -227,7 +227,7 @@ Partial Friend NotInheritable Class MainForm
         Return New Panel() With {
             .Size = New Size(1, 34),
             .BackColor = ColorTranslator.FromHtml("#2C3237"),
-            .Margin = New Padding(0, 17, 10, 0)}
+            .Margin = New Padding(0, ToolHeadingHeight + ToolHeadingGap, 10, 0)}
     End Function
 
     Private Function BuildLeft() As Control
@@ -333,7 +333,7 @@ Partial Friend NotInheritable Class MainForm
         AddHandler _raceTitle.SizeChanged, Sub(s, e) _raceMeta.Left = _raceTitle.Right + 16
 
         _racerStrip.Dock = DockStyle.Top
-        _racerStrip.Height = 164
+        _racerStrip.Height = RacerStrip.PreferredStripHeight
         _racerStrip.PhotoProvider = AddressOf GetPhotoImage
         AddHandler _racerStrip.Resize, Sub(s, e) RequestRacerInfo()
 

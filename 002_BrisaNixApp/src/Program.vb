@@ -15,7 +15,7 @@ Friend Module Program
         Using mutex As New System.Threading.Mutex(False, "Local\BrisaNix_SingleInstance_v1")
             ' A timeout of 0 makes the check return at once instead of blocking.
             If Not mutex.WaitOne(0) Then
-                MessageBox.Show("ZalriVan Keirin はすでに起動しています。", "ZalriVan Keirin", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                MessageBox.Show($"{ProductInfo.ProductName} はすでに起動しています。", ProductInfo.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
             ' Leftovers are cleaned only once this copy owns the mutex, so no other running copy
@@ -51,7 +51,7 @@ Friend Module Program
             "予期しないエラーが発生しました。" & Environment.NewLine & ex?.Message & Environment.NewLine & Environment.NewLine &
             "詳細: " & path &
             If(canContinue, "", Environment.NewLine & "アプリを終了します。"),
-            "ZalriVan Keirin", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ProductInfo.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
     Private Function WriteCrashLog(ex As Exception) As String

@@ -36,8 +36,8 @@ Friend NotInheritable Class RacerStrip : Inherits Control
         SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or
                  ControlStyles.ResizeRedraw Or ControlStyles.UserPaint, True)
         BackColor = Theme.BgColor
-        ' Matches PreferredStripHeight. The card height in OnPaint is derived from Height.
-        Height = 164
+        ' The card height in OnPaint is derived from Height.
+        Height = PreferredStripHeight
     End Sub
 
     Public Const PreferredStripHeight As Integer = 164

@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class VoteForm
         ' Each argument is a JSON string literal, which is also a valid JavaScript string, so
         ' quotes in the values cannot break the script. "}})" in the format string gives the
         ' literal "})" that closes and calls the function.
-        Return "(function(action,encp,disp){var f=document.createElement('form');f.method='post';f.action=action;var add=function(n,v){var i=document.createElement('input');i.type='hidden';i.name=n;i.value=v;f.appendChild(i);};add('encp',encp);add('disp',disp);document.body.appendChild(f);f.submit();return 'ok';" & String.Format("}})({0},{1},{2})", Js(action), Js(raceSiteKey), Js("PJ0315"))
+        Return "(function(action,encp,disp){var f=document.createElement('form');f.method='post';f.action=action;var add=function(n,v){var i=document.createElement('input');i.type='hidden';i.name=n;i.value=v;f.appendChild(i);};add('encp',encp);add('disp',disp);document.body.appendChild(f);f.submit();return 'ok';" & String.Format("}})({0},{1},{2})", Js(action), Js(raceSiteKey), Js(VoteSiteInfo.VoteDisplayId))
     End Function
 
     Private Shared Function Js(value As String) As String
@@ -482,8 +482,7 @@ Partial Friend NotInheritable Class VoteForm
             Dim added = Await RunCartAsync(race, items, fillMode)
             last = added
             If added.State <> CartScriptState.Filled Then
-                ' 999 is the limit shown to the user for the site's list.
-                If added.State = CartScriptState.TooMany Then Return Failed(String.Format("投票サイトの買い目リストに入れられるのは {0}点 までです。", 999))
+                If added.State = CartScriptState.TooMany Then Return Failed(String.Format("投票サイトの買い目リストに入れられるのは {0}点 までです。", VoteCartScript.MaxItems))
                 Return Failed(String.Format("買い目リストに入れられませんでした（{0}{1}）。この画面で、手で買い目を入れてください。", added.State, If(added.Message = "", "", ": " & added.Message)))
             End If
 
@@ -903,7 +902,7 @@ Partial Friend NotInheritable Class VoteForm
                 If i >= 6 AndAlso VoteLoginScript.ReadString(Await _web.ExecuteScriptAsync("document.readyState")) = "complete" Then
                     ' This collects visible error-like texts, trimmed, under 200 characters
                     ' and without duplicates. It skips the ticker, the nav bar and the footer.
-                    Dim errors = VoteLoginScript.ParseErrors(Await _web.ExecuteScriptAsync("(function(){var out=[];var add=function(t){t=(t||'').replace(/\s+/g,' ').trim();if(t&&t.length<200&&out.indexOf(t)<0)out.push(t);};var skip=function(e){return !!(e.closest&&e.closest('#warnticker,.chkTimelogindiv,nav,.navbar,footer'));};document.querySelectorAll('[class*=""error""],[class*=""Error""],[class*=""err_""],[id*=""error""],[id*=""Error""],[id*=""errmsg""],[class*=""alert""],.ui-dialog-content').forEach(function(e){if(e.offsetParent!==null&&!skip(e))add(e.innerText);});return out.join(' / ');})()"))
+                    Dim errors = VoteLoginScript.ParseErrors(Await _web.ExecuteScriptAsync(VoteLoginScript.ReadErrorsScript))
                     If errors <> "" Then
                         Fail(String.Format("（サイトの表示: {0}）", errors))
                         Return
@@ -1004,7 +1003,7 @@ Partial Friend NotInheritable Class VoteForm
             For i = 1 To 120
                 Await Task.Delay(250)
                 If IsDisposed Then Return
-                If VotePageProbeScript.Unwrap(Await _web.ExecuteScriptAsync("(function(){var p=window.__oeProbe;return !p?'none':(p.done?'done':'running');})()")) = "done" Then
+                If VotePageProbeScript.Unwrap(Await _web.ExecuteScriptAsync(VotePageProbeScript.StateScript)) = "done" Then
                     finished = True
                     Exit For
                 End If
@@ -1014,7 +1013,7 @@ Partial Friend NotInheritable Class VoteForm
                 Return
             End If
 
-            Dim summary = VotePageProbeScript.Unwrap(Await _web.ExecuteScriptAsync("(function(){var p=window.__oeProbe;if(!p)return '';return JSON.stringify({path:p.path,title:p.title,scripts:p.scripts,elements:p.elements,globals:p.globals,sourceCount:p.sources.length});})()"))
+            Dim summary = VotePageProbeScript.Unwrap(Await _web.ExecuteScriptAsync(VotePageProbeScript.ReadSummary))
             If summary = "" Then Return
             ' One folder per form, named when the first probe saves.
             If _probeFolder Is Nothing Then _probeFolder = Path.Combine(_probeDirectory, DateTime.Now.ToString("yyyyMMdd_HHmmss"))
