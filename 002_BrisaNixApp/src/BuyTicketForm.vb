@@ -1344,15 +1344,11 @@ Friend NotInheritable Class BuyTicketForm
         Else
             lineText = $"このレースで投票サイトに入れた買い目: {entries.Count}件  " &
                        $"計 {entries.Sum(Function(e) e.TotalYen):#,0}円（" &
-                       String.Join("、", entries.Select(Function(e) $"{BetTypeInfo.DisplayName(e.BetType)} {e.Combinations.Count}点×{e.UnitYen:#,0}円・{StatusName(e.Status)}")) & "）"
+                       String.Join("、", entries.Select(Function(e) $"{BetTypeInfo.DisplayName(e.BetType)} {e.Combinations.Count}点×{e.UnitYen:#,0}円・{PurchaseService.StatusName(e.Status)}")) & "）"
         End If
         lineText &= $"   記録先: {_ledger.FilePath(_raceKey.RaceDate)}"
         If _ledgerLine.Text <> lineText Then _ledgerLine.Text = lineText
     End Sub
-
-    Private Shared Function StatusName(status As LedgerStatus) As String
-        Return PurchaseService.StatusName(status)
-    End Function
 
     Private Sub UpdateRaceLabel()
         Dim race = _getRace.Invoke()

@@ -20,9 +20,7 @@ Friend NotInheritable Class LiveWindow
                    heading As Func(Of String))
         _heading = heading
 
-        Dim venue = VenueCatalog.VenueName(placeCode)
-
-        Text = $"ライブ中継 - {venue}"
+        Text = $"ライブ中継 - {VenueCatalog.VenueName(placeCode)}"
         Theme.StyleForm(Me)
         Size = New Drawing.Size(800, 520)
         MinimumSize = New Drawing.Size(360, 240)

@@ -119,8 +119,7 @@ Partial Friend NotInheritable Class MainForm
             SetFore(_countdownLabel, If(remaining.TotalSeconds <= 60, Theme.RedColor,
                 If(remaining.TotalSeconds <= 300, Theme.AmberColor, Theme.TextColor)))
         End If
-        Dim running = _monitor.IsRunning
-        _statusPill.SetRunning(running)
+        _statusPill.SetRunning(_monitor.IsRunning)
     End Sub
 
     ' ライブ画面を更新する。アプリが選ぶモード（既定）と、各パネルのコンボで選ぶ

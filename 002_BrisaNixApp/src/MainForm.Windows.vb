@@ -7,7 +7,6 @@ Imports BrisaNix.Core.Keirin
 Imports BrisaNix.Core.Models
 Imports BrisaNix.Core.Monitoring
 Imports BrisaNix.Core.Purchase
-Imports BrisaNix.Core.Recommending
 Imports BrisaNix.Core.Results
 Imports BrisaNix.Core.Voting
 
