@@ -1396,7 +1396,7 @@ Friend NotInheritable Class BuyTicketForm
     End Sub
 
     ''' <summary>
-    ''' Sends the queued sets followed by the current input. In Auto mode the user must confirm
+    ''' Sends the queued sets followed by the current input. In Submit mode the user must confirm
     ''' first, and the dialog's default button is Cancel.
     ''' </summary>
     Private Async Function PlaceAsync() As Task
@@ -1458,7 +1458,7 @@ Friend NotInheritable Class BuyTicketForm
                 ' ConfirmPendingListBeforeClose would ask about orders that have already been
                 ' sent.
                 Case Else
-                    'Voted / InputOnly
+                    ' Confirmed / Prepared
                     _pendingOrders.Clear()
                     UpdatePendingListUi()
                     Close()

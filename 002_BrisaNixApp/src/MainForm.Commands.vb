@@ -12,10 +12,6 @@ Imports BrisaNix.Core.Updates
 Partial Friend NotInheritable Class MainForm
     Inherits Form
 
-    ' いま表示中のレースと、車券の種類の選び。
-
-    ' 画面の上の会場の段を作り直す鍵。
-
     ''' <summary>オッズの表のメニュー（右クリック・⋮）を開く前に、今の決まりで中を作り直す。</summary>
     Private Sub OnGridMenuOpening(sender As Object, e As System.ComponentModel.CancelEventArgs)
         _gridMenu.Items.Clear()

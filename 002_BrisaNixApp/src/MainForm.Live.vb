@@ -10,9 +10,6 @@ Imports BrisaNix.Core.Settings
 Partial Friend NotInheritable Class MainForm
     Inherits Form
 
-    ' ダウンロード済みの選手写真。選手ごとに一度だけデコードして使い回す。
-    ' 購入台帳。
-
     Private Sub RefreshOdds()
         If Not _selectedRace.HasValue Then
             _grid.SetRows(New List(Of OddsRow))
@@ -426,9 +423,4 @@ Partial Friend NotInheritable Class MainForm
             Select(Function(g) $"{BetTypeInfo.DisplayName(g.Key)}{BetTypeInfo.CodeOf(g.Key)}  " &
                                String.Join(", ", g.SelectMany(Function(e) e.Combinations)))
     End Function
-
-    ' 賭け情報欄の中身を更新した時刻。
-    ' [トップ変え]で上下を入れ替えたときに、時間割で上に来るはずだったレース。
-    ' 設定（または会場マスタ）の到着を待っている、手動モードの会場復元の保留。
-    ' 賭け情報欄を表示しているか（まだ決めていなければ Nothing）。
 End Class

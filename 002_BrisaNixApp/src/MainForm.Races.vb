@@ -6,8 +6,6 @@ Imports BrisaNix.Core.Updates
 Partial Friend NotInheritable Class MainForm
     Inherits Form
 
-    ' 結果・買い目の更新時刻
-
     ''' <summary>右側の列（ライブ映像、結果と買い目、ログ）</summary>
     Private Function BuildSide() As Control
         Dim holder As New Panel With {.Dock = DockStyle.Right, .Width = 640, .Padding = New Padding(6, 0, 12, 12), .BackColor = Theme.BgColor}

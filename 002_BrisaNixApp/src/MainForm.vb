@@ -22,9 +22,9 @@ Partial Friend NotInheritable Class MainForm
     Private ReadOnly _results As ResultsService
     Private ReadOnly _resultsCollector As ResultsCollector
     Private _resultsForm As ResultsForm
-    Private ReadOnly _photoCache As New Dictionary(Of String, Image)()
+    Private ReadOnly _photoCache As New Dictionary(Of String, Image)()  'ダウンロード済みの選手写真。選手ごとに一度だけデコードして使い回す
     Private _graphForm As OddsGraphForm            'モードレス・使い回し
-    Private ReadOnly _purchaseLedger As PurchaseLedger
+    Private ReadOnly _purchaseLedger As PurchaseLedger  '購入台帳
     Private ReadOnly _purchase As PurchaseService
     Private _buyForm As BuyTicketForm              'モードレス・使い回し
     Private _purchaseHistoryForm As PurchaseHistoryForm  '購入履歴(売上/払戻集計)
@@ -75,6 +75,7 @@ Partial Friend NotInheritable Class MainForm
     Private ReadOnly _uiTimer As New Timer() With {.Interval = 500}
     Private ReadOnly _toolTip As New ToolTip()
 
+    ' いま表示中のレースと、車券の種類の選び。
     Private _selectedBetType As BetType
     Private _selectedRace As RaceKey?
     Private _oddsDirty As Boolean
@@ -82,7 +83,7 @@ Partial Friend NotInheritable Class MainForm
     Private _racerDirty As Boolean
     Private _scheduleDirty As Boolean
     Private _lastListRefresh As DateTime = DateTime.MinValue
-    Private _venueStripKey As String = ""
+    Private _venueStripKey As String = ""           '画面の上の会場の段を作り直す鍵
     Private _shutdownDone As Boolean
     Private _followToday As Boolean = True           '日付「今日」中は次の締切へ自動追従
     Private _pendingSelect As RaceKey?               'レース無消失の復元に使う退避選択
@@ -90,14 +91,14 @@ Partial Friend NotInheritable Class MainForm
     Private _updateResult As UpdateCheckResult
     Private _updateChecking As Boolean
     Private _licenseRechecking As Boolean
-    Private _betsCheckedAt As DateTime = DateTime.MinValue      '今日の購入取得時刻
+    Private _betsCheckedAt As DateTime = DateTime.MinValue      '賭け情報欄の中身を更新した時刻
     Private _liveBetsCheckedAt As DateTime = DateTime.MinValue  'ライブの買い目欄の更新時刻
-    Private _liveSwappedRace As RaceKey?                        '最後に場を入れ替えたレース
-    Private _liveRestorePending As Boolean = True               '起動後最初の自動入れ替えを済ませたか
+    Private _liveSwappedRace As RaceKey?                        '[トップ変え]で上下を入れ替えたときに、時間割で上に来るはずだったレース
+    Private _liveRestorePending As Boolean = True               '設定（または会場マスタ）の到着を待っている、手動モードの会場復元の保留
     ''' <summary>
     ''' This stays Nothing before the first decision, which differs from both True and False.
     ''' </summary>
-    Private _betsShown As Boolean?                               '「今日の購入」欄の最終表示状態(切替時のみ操作)
+    Private _betsShown As Boolean?                               '賭け情報欄を表示しているか（まだ決めていなければ Nothing）
 
     Public Sub New()
         _settings = SettingsStore.Load(Nothing)

@@ -386,8 +386,8 @@ Partial Friend NotInheritable Class VoteForm
     End Sub
 
     ''' <summary>
-    ''' Enters the app's bets into the site's list and opens the confirm page. In Auto and Test
-    ''' modes it goes on to SubmitAsync; Manual mode stops at the confirm page.
+    ''' Enters the app's bets into the site's list and opens the confirm page. In Submit and DryRun
+    ''' modes it goes on to SubmitAsync; PrepareOnly mode stops at the confirm page.
     ''' </summary>
     Public Async Function FillCartAsync(race As RaceKey, items As IReadOnlyList(Of CartItem), mode As VoteMode) As Task(Of BetPrepareResult)
         If _filling Then Return Failed("ほかの買い目を入れている途中です。終わってから、もう一度押してください。")
@@ -396,7 +396,7 @@ Partial Friend NotInheritable Class VoteForm
             Dim saved = _store.TryLoad()
             If saved Is Nothing OrElse Not saved.HasPincode Then
                 ' Without a saved PIN, the confirm page cannot be completed, so the fill stops
-                ' there as in Manual mode.
+                ' there as in PrepareOnly mode.
                 mode = VoteMode.PrepareOnly
                 RaiseEvent LogMessage(Me, "[投票サイト] 暗証番号が保存されていないため、投票の確認画面で止めます（「ログイン情報」で暗証番号を保存すると、投票まで自動で行います）。")
             End If
@@ -455,7 +455,7 @@ Partial Friend NotInheritable Class VoteForm
 
             Dim fillMode = VoteCartScript.CartMode.Replace
             Dim kept As CartScriptResult = Nothing
-            ' In Auto and Test modes, leftover list items and drafts are always replaced
+            ' In Submit and DryRun modes, leftover list items and drafts are always replaced
             ' without asking, so they are never voted with the app's bets. The logged count
             ' covers list items only.
             If (page.ItemCount > 0 OrElse page.DraftCount > 0) AndAlso mode <> VoteMode.PrepareOnly Then
@@ -501,7 +501,7 @@ Partial Friend NotInheritable Class VoteForm
                 Return Failed(String.Format("買い目リストの中身が、入れた買い目と一致しませんでした（入れた {0}点、リスト {1}点）。", items.Count, check.ItemCount) & "この画面で買い目リストを確かめてください（「投票」は押していません）。")
             End If
             ' listYen covers every list item, including ones kept in Append mode. The
-            ' Manual-mode warnings below compare against it.
+            ' PrepareOnly-mode warnings below compare against it.
             Dim listYen = check.ListYen
             RaiseEvent LogMessage(Me, String.Format("[投票サイト] {0} の買い目リストに入れました: {1}点 計{2:#,0}円（{3}）", race.DisplayName, items.Count, total, VoteCartScript.Describe(items, 8)))
             If check.Message <> "" Then
@@ -523,7 +523,7 @@ Partial Friend NotInheritable Class VoteForm
             Dim confirm As CartScriptResult = Nothing
             ' This polls up to 15 s. The latest Confirm read is kept, but polling goes on
             ' until a positive total is readable. A confirm page with no total can therefore
-            ' come out of the loop and fail the Auto check below.
+            ' come out of the loop and fail the Submit check below.
             If confirmRun.State = CartScriptState.Clicked OrElse confirmRun.State = CartScriptState.ConfirmScreen Then
                 For i = 1 To 60
                     Await Task.Delay(250)
@@ -542,7 +542,7 @@ Partial Friend NotInheritable Class VoteForm
                 SetStatus(message, Theme.AmberColor)
                 RaiseEvent LogMessage(Me, "[投票サイト] " & message)
                 SaveDiagnostics("confirm", confirmRun)
-                ' Outside Manual mode, not reaching the confirm page is a failure. Manual mode
+                ' Outside PrepareOnly mode, not reaching the confirm page is a failure. PrepareOnly mode
                 ' reports the list as Prepared.
                 If mode <> VoteMode.PrepareOnly Then Return Failed(message)
                 ' Long is capped at Integer.MaxValue before CInt, so a very large total cannot
@@ -559,7 +559,7 @@ Partial Friend NotInheritable Class VoteForm
             Dim cred = _store.TryLoad()
             Dim pinFilled = False
             ' The PIN is filled whenever one is saved, in every mode. Errors are swallowed: in
-            ' Manual mode only the message changes, and SubmitAsync checks the PIN field
+            ' PrepareOnly mode only the message changes, and SubmitAsync checks the PIN field
             ' again.
             If cred IsNot Nothing AndAlso cred.HasPincode Then
                 Try
@@ -570,7 +570,7 @@ Partial Friend NotInheritable Class VoteForm
             End If
 
             If mode <> VoteMode.PrepareOnly Then
-                ' Auto and Test only go ahead when the confirm page's total equals the app's
+                ' Submit and DryRun only go ahead when the confirm page's total equals the app's
                 ' total exactly. In these modes the list was always replaced, so leftover
                 ' items cannot make the totals match.
                 If Not confirm.TotalYen.HasValue OrElse confirm.TotalYen.Value <> total Then
@@ -579,8 +579,8 @@ Partial Friend NotInheritable Class VoteForm
                 Try
                     Return Await SubmitAsync(race, items, total, mode)
                 Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is COMException
-                    ' In Auto mode the exception may come after OK was pressed, so the result
-                    ' is Uncertain rather than Failed. Test mode never presses OK, so it can
+                    ' In Submit mode the exception may come after OK was pressed, so the result
+                    ' is Uncertain rather than Failed. DryRun mode never presses OK, so it can
                     ' only fail.
                     If mode = VoteMode.Submit Then Return Uncertain(String.Format("投票の途中で投票サイトの画面を操作できなくなりました: {0}", ex.Message))
                     Return Failed(String.Format("投票サイトの画面を操作できませんでした: {0}", ex.Message))
@@ -709,7 +709,7 @@ Partial Friend NotInheritable Class VoteForm
         End If
 
         ' The expected total goes with the OK click so the script can refuse with
-        ' AmountMismatch instead of pressing OK. This is a second check on top of the one just
+        ' Mismatch instead of pressing OK. This is a second check on top of the one just
         ' above.
         r = Await RunSubmitAsync(SubmitAction.Ok, total)
         If r.State = SubmitScriptState.Mismatch Then
@@ -861,7 +861,7 @@ Partial Friend NotInheritable Class VoteForm
             Dim script = VoteLoginScript.Build(_site, cred)
             Dim loginState = LoginScriptState.Waiting
             ' The login script is re-run every 300 ms, up to 40 times (about 12 s), while it
-            ' reports Pending.
+            ' reports Waiting.
             For i = 1 To 40
                 If IsDisposed Then Return
                 Dim current = CurrentUri
@@ -874,7 +874,7 @@ Partial Friend NotInheritable Class VoteForm
                 If loginState <> LoginScriptState.Waiting Then Exit For
                 Await Task.Delay(300)
             Next
-            ' Gone ends the attempt without marking a failure.
+            ' WrongPage ends the attempt without marking a failure.
             If loginState = LoginScriptState.WrongPage Then Return
             If loginState <> LoginScriptState.Submitted Then
                 Fail("ログインの画面を読み取れませんでした（サイトの作りが変わった可能性があります）。この画面で手で入れてログインしてください。")
